@@ -469,7 +469,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                 ' The value is taken by removing the tag name and every "|" from the line;
                 ' TrimStart then drops the line break and indentation left in front. For example,
                 ' "  xMotivo|Rejeicao|xMotivo|" gives "Rejeicao".
-                Texto_R = retorno_final.Split(vbCrLf)
+                Texto_R = retorno_final.Split(ControlChars.Cr, ControlChars.Lf)
                 For Each txtLinha4 As String In Texto_R
                     Dim txtLinha5 As String = txtLinha4
                     Dim Texto_R_CF1() As String
@@ -512,7 +512,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             If Texto <> "" Then
                 Dim Texto_R() As String
                 Dim retorno_final As String = Texto.TrimStart
-                Texto_R = retorno_final.Split(vbCrLf)
+                Texto_R = retorno_final.Split(ControlChars.Cr, ControlChars.Lf)
                 For Each txtLinha4 As String In Texto_R
                     Dim txtLinha5 As String = txtLinha4
                     Dim Texto_R_CF1() As String
@@ -559,7 +559,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             If Texto <> "" Then
                 Dim Texto_R() As String
                 Dim retorno_final As String = Texto.TrimStart
-                Texto_R = retorno_final.Split(vbCrLf)
+                Texto_R = retorno_final.Split(ControlChars.Cr, ControlChars.Lf)
                 For Each txtLinha4 As String In Texto_R
                     Dim txtLinha5 As String = txtLinha4
                     Dim Texto_R_CF1() As String

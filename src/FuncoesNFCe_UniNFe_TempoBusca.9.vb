@@ -296,7 +296,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                 Dim contagem = 0
 
-                For Each text In stringDividida2
+                For Each text As String In stringDividida2
 
                     Dim Diretorio As String = text.Replace(vbLf, "")
 

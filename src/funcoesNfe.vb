@@ -1,0 +1,84 @@
+Imports System.Data.SqlClient
+
+''' <summary>
+''' Helpers for the access key and for recording a document that UniNFe rejected.
+''' </summary>
+Module funcoesNfe
+
+    Private ReadOnly Aleatorio As New Random()
+
+    ''' <summary>
+    ''' Keeps only the digits, so "12.345.678/0001-95" gives "12345678000195".
+    ''' </summary>
+    Public Function removeFormatacao(ByVal cnpj) As String
+        Return New String(Convert.ToString(cnpj).Where(Function(c) Char.IsDigit(c)).ToArray())
+    End Function
+
+    ''' <summary>
+    ''' A random Integer from minimo to maximo, both included.
+    ''' </summary>
+    Public Function RandomNumber(ByVal maximo As Integer, ByVal minimo As Integer) As Integer
+        SyncLock Aleatorio
+            Return Aleatorio.Next(minimo, maximo + 1)
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' The access key's check digit: the digits weighted 2 to 9 from the right, restarting at 2;
+    ''' a remainder of 0 or 1 gives 0, any other gives 11 minus the remainder.
+    ''' </summary>
+    Public Function modulo11(ByVal chave) As Integer
+        Dim soma As Integer = 0
+        Dim peso As Integer = 2
+        Dim digitos As String = Convert.ToString(chave)
+        For i = digitos.Length - 1 To 0 Step -1
+            soma += Val(digitos(i)) * peso
+            peso = If(peso = 9, 2, peso + 1)
+        Next
+        Dim resto As Integer = soma Mod 11
+        Return If(resto < 2, 0, 11 - resto)
+    End Function
+
+    Private Function ConexaoBanco() As SqlConnection
+        Return New SqlConnection("server = " & My.Settings.Sat_Local_Servidor & ";database = " & My.Settings.Sat_Nome_Banco & "; uid = " & My.Settings.Sat_Usuario_Banco & "; pwd = " & My.Settings.Sat_Senha_Banco)
+    End Function
+
+    ''' <summary>
+    ''' The tblXML_NFCe row of that access key gets Situacao = StatusNota and the message appended
+    ''' to Mensagem_Retorno. Never throws.
+    ''' </summary>
+    Public Sub RegistrarRetornoErroNFCe(ByVal DataEntrada, ByVal HoraEntrada, ByVal DataSaida, ByVal HoraSaida, ByVal DataRetorno, ByVal chaveAcesso, ByVal Retorno, ByVal nProtocolo, ByVal CST, ByVal Origem, ByVal Tipo, ByVal StatusNota)
+        Try
+            Using con As SqlConnection = ConexaoBanco()
+                Dim Cmd As New SqlCommand("update tblXML_NFCe set Situacao = @Situacao, Mensagem_Retorno = isnull(Mensagem_Retorno, '') + @Mensagem_Retorno where chaveAcesso = @chaveAcesso", con)
+                Cmd.Parameters.AddWithValue("@Situacao", Convert.ToString(StatusNota))
+                Cmd.Parameters.AddWithValue("@Mensagem_Retorno", vbNewLine & Convert.ToString(Retorno))
+                Cmd.Parameters.AddWithValue("@chaveAcesso", Convert.ToString(chaveAcesso))
+                con.Open()
+                Cmd.ExecuteNonQuery()
+            End Using
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The tblNFe row of that chave_nfe gets Sistuacao_nfe = StatusNota and the message appended to
+    ''' Historico. Never throws.
+    ''' </summary>
+    Public Sub RegistrarRetornoErroNFe(ByVal DataEntrada, ByVal HoraEntrada, ByVal DataSaida, ByVal HoraSaida, ByVal DataRetorno, ByVal chaveAcesso, ByVal Retorno, ByVal nProtocolo, ByVal CST, ByVal Origem, ByVal Tipo, ByVal StatusNota, ByVal DataHoraAtualizacao)
+        Try
+            Using con As SqlConnection = ConexaoBanco()
+                Dim Cmd As New SqlCommand("update tblNFe set Sistuacao_nfe = @Sistuacao_nfe, Historico = isnull(Historico, '') + @Historico where chave_nfe = @chave_nfe", con)
+                Cmd.Parameters.AddWithValue("@Sistuacao_nfe", Convert.ToString(StatusNota))
+                Cmd.Parameters.AddWithValue("@Historico", vbNewLine & Convert.ToString(Retorno))
+                Cmd.Parameters.AddWithValue("@chave_nfe", Convert.ToString(chaveAcesso))
+                con.Open()
+                Cmd.ExecuteNonQuery()
+            End Using
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+End Module

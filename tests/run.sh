@@ -1,0 +1,21 @@
+#!/usr/bin/env bash
+# Builds the program and its tests, then runs the tests under Mono, in a scratch folder that
+# holds the program's C:\Taltedex_\Banco folder and settings, under Xvfb when there is no display.
+set -e
+repo=$(cd "$(dirname "$0")/.." && pwd)
+dotnet build "$repo/tests/NFeNFCeBelsaRia.Tests.vbproj" -o "$repo/build/tests" -nologo -v q
+work=$(mktemp -d)
+trap 'rm -rf "$work"' EXIT
+"$repo/scripts/preparar-pasta.sh" "$work"
+runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
+cd "$work"
+export NFE_PASTA_TESTES="$work" HOME="$work/home" MONO_IOMAP=all LANG=pt_BR.UTF-8
+xvfb=(); [ -n "$DISPLAY" ] || xvfb=(xvfb-run -a -s "-screen 0 1280x1024x24")
+set +e
+"${xvfb[@]}" mono "$runner" "$repo/build/tests/NFeNFCeBelsaRia.Tests.dll" -noshadow -parallel none -xml "$work/resultado.xml" "$@"
+rc=$?
+set -e
+total=$(grep -o 'total="[0-9]*"' "$work/resultado.xml" | head -1 | tr -dc 0-9)
+falhas=$(grep -o 'failed="[0-9]*"' "$work/resultado.xml" | head -1 | tr -dc 0-9)
+echo "$((total - falhas)) passed, $falhas failed"
+exit $rc

@@ -258,7 +258,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         Try
                             Dim NomeBackup As String = My.Settings.PastaUniNFeBackupErro & "\" & NomeArquivoRetorno.Replace("-eve.xml", "-eve.err")
                             Dim ArquivoErr As New System.IO.StreamWriter(NomeBackup)
-                            ArquivoErr.WriteLine(ConteudotextoErro)
+                            ArquivoErr.WriteLine(ConteudotextoAtualErr)
                             ArquivoErr.Close()
                         Catch ex As Exception
 
@@ -291,7 +291,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         Try
                             Dim NomeBackup As String = My.Settings.PastaUniNFeBackupErro & "\" & NomeArquivoRetorno.Replace("-eve.xml", "-ped-eve.err")
                             Dim ArquivoErr As New System.IO.StreamWriter(NomeBackup)
-                            ArquivoErr.WriteLine(ConteudotextoErro)
+                            ArquivoErr.WriteLine(ConteudotextoAtualErr)
                             ArquivoErr.Close()
                         Catch ex As Exception
 

@@ -197,7 +197,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                             Else
                                                 'ocorreu um problema no envio ou na geracao do Xml da NFe
                                                 RetornoEvento = RetornoEvento
-                                                Situacao_Venda = "Erro ao cancelar"
+                                                Situacao_Venda = "Erro ao Solicitar"
                                                 ' tempo = Now ends the loop only once the clock has
                                                 ' moved past it by the next check. The remaining
                                                 ' steps of this pass still run first.
@@ -252,7 +252,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         Try
                             Dim ArquivoBackupRetornoErro As String = My.Settings.PastaUniNFeBackupErro & "\" & NomeArquivoRetorno.Replace("-eve.xml", "-eve.err")
                             Dim arquivo_erro As StreamWriter = New StreamWriter(ArquivoBackupRetornoErro)
-                            arquivo_erro.WriteLine(ConteudotextoErro)
+                            arquivo_erro.WriteLine(conteudoErro)
                             arquivo_erro.Close()
                         Catch ex As Exception
                         End Try
@@ -278,7 +278,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         Try
                             Dim ArquivoBackupRetornoErroPed As String = My.Settings.PastaUniNFeBackupErro & "\" & NomeArquivoRetorno.Replace("-eve.xml", "-ped-eve.err")
                             Dim arquivo_erro_ped As StreamWriter = New StreamWriter(ArquivoBackupRetornoErroPed)
-                            arquivo_erro_ped.WriteLine(ConteudotextoErro)
+                            arquivo_erro_ped.WriteLine(conteudoErro)
                             arquivo_erro_ped.Close()
                         Catch ex As Exception
                         End Try
@@ -418,7 +418,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                                 Else
                                                     'ocorreu um problema no envio ou na geracao do Xml da NFe
                                                     RetornoEvento = RetornoEvento
-                                                    Situacao_Venda = "Erro ao cancelar"
+                                                    Situacao_Venda = "Erro ao Solicitar"
                                                     tempo = Now.AddSeconds(-180)
                                                 End If
                                             End If

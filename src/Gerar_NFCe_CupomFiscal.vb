@@ -1006,12 +1006,12 @@ Module Gerar_NFCe_CupomFiscal
                                         TFiltro_vMunicipal = Format(TFiltro_vMunicipal, "0.00")
                                         TFiltro_vTmunicipal = Format(TFiltro_vTmunicipal, "0.00")
 
-                                        ' These hold the current item's shares, not a running sum.
-                                        ' vTotTribTotal is the running sum.
-                                        vFederal = TFiltro_vFederal
-                                        vEstadual = TFiltro_vEstadual
-                                        vMunicipal = TFiltro_vMunicipal
-                                        vTmunicipal = TFiltro_vTmunicipal
+                                        ' Each item's shares are added to the sale's totals, as
+                                        ' vTotTribTotal adds each item's vTotTrib.
+                                        vFederal = vFederal + TFiltro_vFederal
+                                        vEstadual = vEstadual + TFiltro_vEstadual
+                                        vMunicipal = vMunicipal + TFiltro_vMunicipal
+                                        vTmunicipal = vTmunicipal + TFiltro_vTmunicipal
                                     Next
 
                                     ' Example: 2.69 + 0 + 3.60 + 0 = 6.29 for vTotTrib of this
@@ -1079,12 +1079,12 @@ Module Gerar_NFCe_CupomFiscal
 
                                     ElseIf ComplementoCST = "201" Then
 
-                                        .WriteStartElement("ICMSSN202")
+                                        .WriteStartElement("ICMSSN201")
 
                                         'Origem
                                         .WriteElementString("orig", Origem)
                                         '--CSOSN
-                                        .WriteElementString("CSOSN", "202")
+                                        .WriteElementString("CSOSN", "201")
 
                                         cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST)
                                         .WriteElementString("modBCST", cstOperacao)
@@ -1233,7 +1233,7 @@ Module Gerar_NFCe_CupomFiscal
 
                                         .WriteElementString("pMVAST", ValorPardaoNFCe(Replace(MargemValorAdic_ICMS_ST.ToString("N4"), ",", ".")))
 
-                                        .WriteElementString("pRedBCST", ValorPardaoNFCe(Replace(MargemValorAdic_ICMS_ST.ToString("N4"), ",", ".")))
+                                        .WriteElementString("pRedBCST", ValorPardaoNFCe(Replace(Reducao_BC_ICMS_ST.ToString("N4"), ",", ".")))
 
                                         .WriteElementString("vBCST", ValorPardaoNFCe(Replace(BC_ICMS_ST.ToString("N4"), ",", ".")))
 
@@ -1399,7 +1399,7 @@ Module Gerar_NFCe_CupomFiscal
 
                                         .WriteElementString("pFCPST", ValorPardaoNFCe(Replace(Relativo_FCP_ST.ToString("N4"), ",", ".")))
 
-                                        .WriteElementString("vFCPST", ValorPardaoNFCe(Replace(Relativo_FCP_ST.ToString("N4"), ",", ".")))
+                                        .WriteElementString("vFCPST", ValorPardaoNFCe(Replace(Valor_ICMS_FCP_ST.ToString("N4"), ",", ".")))
 
                                         'Valor do ICMS desonerado
                                         .WriteElementString("vICMSDeson", ValorPardaoNFCe(Replace(Valor_ICMS_ST_Desoneracodo.ToString("N4"), ",", ".")))
@@ -1451,7 +1451,7 @@ Module Gerar_NFCe_CupomFiscal
                                         'Modalidade de determinação da BC do ICMS
                                         '--- ST 'MODALIDADE BASE CÀLCULO
                                         cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST)
-                                        .WriteElementString("modBCST", cstOperacao)
+                                        .WriteElementString("modBC", cstOperacao)
 
                                         .WriteElementString("pRedBC", ValorPardaoNFCe(Replace(Reducao_bc_icms.ToString("N4"), ",", ".")))
 
@@ -1506,7 +1506,7 @@ Module Gerar_NFCe_CupomFiscal
                                         'Modalidade de determinação da BC do ICMS
                                         '--- ST 'MODALIDADE BASE CÁLCULO
                                         cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST)
-                                        .WriteElementString("modBCST", cstOperacao)
+                                        .WriteElementString("modBC", cstOperacao)
 
                                         .WriteElementString("pRedBC", ValorPardaoNFCe(Replace(Reducao_bc_icms.ToString("N4"), ",", ".")))
                                         .WriteElementString("vBC", ValorPardaoNFCe(Replace(BC_ICMS.ToString("N4"), ",", ".")))
@@ -1873,7 +1873,7 @@ Module Gerar_NFCe_CupomFiscal
             With writer
                 .WriteStartElement("infAdic")
 
-                ' The three amounts are the last item's shares as assigned in the IBPT loop.
+                ' The three amounts are the sale's totals of the items' shares.
                 ' versao is the version of the last IBPT row read.
                 .WriteElementString("infCpl", "Empresa optante pelo " & My.Settings.RegimeTributario & ", conforme lei compl. 128 de 19/12/2008" & "" &
                     ";Voce pagou aproximadamente: " & "R$ " & vFederal.ToString("N2") & " trib. federais / R$ " & vMunicipal.ToString("N2") & " trib. estaduais / R$ " & vTmunicipal.ToString("N2") & " trib. municipais. Fonte: " & "IBPT " & versao & ";")

@@ -6,16 +6,16 @@ Public Class AcessoBancoDadosTestes
         Configuracoes.Sat_Dias_Pesquisas = "3"
         Configuracoes.Sat_MinutosPesquisa = ""
         Using formulario As New FormBancoDados()
-            formulario.txbLocalServidor.Text = "127.0.0.1,14330"
-            formulario.txbNomeBancoDados.Text = "BelsaRia"
-            formulario.txbUsuarioBancoDados.Text = "sa"
-            formulario.txbSenhaBancoDados.Text = "Senha çé 123"
+            formulario.txbLocalServidor.Text = Servidor
+            formulario.txbNomeBancoDados.Text = NomeBanco
+            formulario.txbUsuarioBancoDados.Text = Usuario
+            formulario.txbSenhaBancoDados.Text = Senha
             Chamar(formulario, "RegistrarAcessoAoBanco")
 
             Dim texto As String = File.ReadAllText("C:/Taltedex_/Banco/AcessoBancoDadosSat.txt")
             Assert.Equal(11, File.ReadAllLines("C:/Taltedex_/Banco/AcessoBancoDadosSat.txt").Length)
-            Assert.DoesNotContain("Senha", texto)
-            Assert.DoesNotContain("BelsaRia", texto)
+            Assert.DoesNotContain(Senha, texto)
+            Assert.DoesNotContain(NomeBanco, texto)
 
             Configuracoes.Sat_Local_Servidor = ""
             Configuracoes.Sat_Nome_Banco = ""
@@ -23,10 +23,10 @@ Public Class AcessoBancoDadosTestes
             Configuracoes.Sat_Dias_Pesquisas = ""
             Assert.True(formulario.DescriptografarAcessobancoDados())
         End Using
-        Assert.Equal("127.0.0.1,14330", Configuracoes.Sat_Local_Servidor)
-        Assert.Equal("BelsaRia", Configuracoes.Sat_Nome_Banco)
-        Assert.Equal("sa", Configuracoes.Sat_Usuario_Banco)
-        Assert.Equal("Senha çé 123", Configuracoes.Sat_Senha_Banco)
+        Assert.Equal(Servidor, Configuracoes.Sat_Local_Servidor)
+        Assert.Equal(NomeBanco, Configuracoes.Sat_Nome_Banco)
+        Assert.Equal(Usuario, Configuracoes.Sat_Usuario_Banco)
+        Assert.Equal(Senha, Configuracoes.Sat_Senha_Banco)
         Assert.Equal("3", Configuracoes.Sat_Dias_Pesquisas)
         Assert.Equal("", Configuracoes.Sat_MinutosPesquisa)
     End Sub

@@ -43,6 +43,11 @@ Friend Module Ambiente
                     .Sat_Senha_Banco = Senha
                     .Usar_BancoDados_Diferentes = ""
                 End With
+                ' The program's modules build their connection strings once, from the settings
+                ' of that moment, as a started program does with its saved settings.
+                For Each modulo In GetType(Form1).Assembly.GetTypes().Where(Function(t) t.IsDefined(GetType(CompilerServices.StandardModuleAttribute), False))
+                    Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(modulo.TypeHandle)
+                Next
             End If
             Return MySettings.Default
         End Get

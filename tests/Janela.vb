@@ -51,4 +51,13 @@ Friend Module Janela
         principal.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' What the search thread is doing. Read here and not in a test's body: Mono runs the
+    ''' module's initializers, which build its connection string from the settings, as soon as
+    ''' a method that touches the module is compiled.
+    ''' </summary>
+    Public Function SituacaoDaBusca() As String
+        Return FuncoesNFCe_UniNFe_TempoBusca.Status_FuncaoNFCe
+    End Function
+
 End Module

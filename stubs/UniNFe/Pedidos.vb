@@ -84,7 +84,21 @@ Public Module Pedidos
                        E("xMotivo", "Autorizado o uso da NF-e")))
         End If
 
-        ' First the authorized documents (the program looks for both in the current month)...
+        ' First the reply: its own cStat 104 first, so the last cStat is the protocol's 100, and
+        ' exactly one chNFe (inside infProt)...
+        Dim infProt As XElement = Elemento(prot, "infProt")
+        GravarXml(Path.Combine(PastaRetorno(pastaCnpj), chave & "-pro-rec.xml"),
+                  E("retConsReciNFe", New XAttribute("versao", "4.00"),
+                    E("tpAmb", tpAmb),
+                    E("verAplic", VerAplic),
+                    E("cStat", "104"),
+                    E("xMotivo", "Lote processado"),
+                    E("cUF", chave.Substring(0, 2)),
+                    E("dhRecbto", Campo(infProt, "dhRecbto")),
+                    New XElement(prot)))
+        ' ...then the authorized documents (the program looks for both in the current month,
+        ' once a reply with cStat 100 for this key was read; the reply carries the protocol
+        ' number that the program records for an NF-e).
         Dim mes As String = PastaMes(pastaCnpj)
         GravarAtomico(Path.Combine(mes, chave & "-nfe.xml"), LerBytes(arquivo))
         Dim nfe As XElement
@@ -96,18 +110,6 @@ Public Module Pedidos
         GravarXml(Path.Combine(mes, chave & "-procNFe.xml"),
                   E("nfeProc", New XAttribute("versao", "4.00"), nfe, prot))
 
-        ' ...then the reply: its own cStat 104 first, so the last cStat is the protocol's 100,
-        ' and exactly one chNFe (inside infProt).
-        Dim infProt As XElement = Elemento(prot, "infProt")
-        GravarXml(Path.Combine(PastaRetorno(pastaCnpj), chave & "-pro-rec.xml"),
-                  E("retConsReciNFe", New XAttribute("versao", "4.00"),
-                    E("tpAmb", tpAmb),
-                    E("verAplic", VerAplic),
-                    E("cStat", "104"),
-                    E("xMotivo", "Lote processado"),
-                    E("cUF", chave.Substring(0, 2)),
-                    E("dhRecbto", Campo(infProt, "dhRecbto")),
-                    New XElement(prot)))
         Log(cnpj & " " & chave & "-nfe.xml (mod " & chave.Substring(20, 2) & ") -> " & chave &
             "-pro-rec.xml cStat 100 nProt " & Campo(infProt, "nProt") & If(repetida, " (ja autorizada antes: mesmo protocolo)", ""))
     End Sub

@@ -1,0 +1,78 @@
+Public Class EmissaoNFCeTestes
+
+    <Fact>
+    Public Sub VendaPendenteDaBuscaAutomaticaEAutorizada()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirVenda("5120261216100000", "Nao", Item("1", "Pao de queijo", 2.5, 4))
+        Configuracoes.Sat_Busca_Automatica = "Sim"
+        Buscar(Function() CInt(Banco.Valor("select count(*) from tblXML_NFCe where Situacao = 'Autorizado'")) > 0)
+        Dim nota = Banco.Linhas("select Situacao, XmlRetorno, chaveAcesso, NumeroExtrato from tblXML_NFCe where CodigoVenda = '5120261216100000'")
+        Assert.Equal("Autorizado", nota.Rows(0)("Situacao"))
+        Assert.Contains("<nProt>", CStr(nota.Rows(0)("XmlRetorno")))
+        Assert.Equal("Enviado", Banco.Valor("select Situacao from tblGeradoXmlVenda where CodigoVenda = '5120261216100000'"))
+    End Sub
+
+    <Fact>
+    Public Sub VendaSatSimEAutorizada()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        Configuracoes.Sat_Busca_Automatica = "Nao"
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirVenda("5120261216110000", "Sim", Item("1", "Pao de queijo", 2.5, 2))
+        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216110000'")) = "Autorizado"))
+        Assert.Equal("Enviado", Banco.Valor("select Situacao from tblGeradoXmlVenda where CodigoVenda = '5120261216110000'"))
+    End Sub
+
+    <Fact>
+    Public Sub VendaSatReiEAutorizada()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        Configuracoes.Sat_Busca_Automatica = "Nao"
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirVenda("5120261216120000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
+        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216120000'")) = "Autorizado"))
+        Dim venda = Banco.Linhas("select Situacao, Sat from tblGeradoXmlVenda where CodigoVenda = '5120261216120000'").Rows(0)
+        Assert.Equal("Enviado", venda("Situacao"))
+        ' Saving the authorized reply turns 'Rei' into 'Sim', so the sale leaves the 'Rei' search.
+        Assert.Equal("Sim", venda("Sat"))
+    End Sub
+
+    ''' <summary>
+    ''' A 'Rei' sale that already has its XML record: no authorized file is found, the situation
+    ''' query answers that the key is unknown, and the sale is issued again under the same key
+    ''' and number.
+    ''' </summary>
+    <Fact>
+    Public Sub VendaSatReiComRegistroConsultaAChave()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        Configuracoes.Sat_Busca_Automatica = "Nao"
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirVenda("5120261216130000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
+        Dim chaveVenda = Chave("65", 7)
+        Banco.Executar("insert into tblXML_NFCe (CodigoVenda, NumeroExtrato, serie, Situacao, chaveAcesso, XmlGerado, DataHoraAtualizacao) values ('5120261216130000', '7', '1', 'Enviado', @p0, '<NFe/>', @p1)",
+                       chaveVenda, Now.ToString("yyyy-MM-dd HH:mm:ss"))
+        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216130000'")) = "Autorizado"))
+        Dim nota = Banco.Linhas("select chaveAcesso, NumeroExtrato, XmlRetorno from tblXML_NFCe where CodigoVenda = '5120261216130000'").Rows(0)
+        Assert.Equal(chaveVenda, nota("chaveAcesso"))
+        Assert.Equal("7", nota("NumeroExtrato"))
+        Assert.Contains("<cStat>100</cStat>", CStr(nota("XmlRetorno")))
+        Assert.True(File.Exists(Configuracoes.PastaUniNFeCNPJ.Replace("\", "/") & "/BackupRetorno/" & chaveVenda & "-sit.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub VendaRejeitadaTemOErroRegistrado()
+        PrepararInstalacao()
+        Banco.Executar("update tblDadosEmpresa set CnpjEmpresa = '1234567800019'")
+        PrepararUniNFe()
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirVenda("5120261216140000", "Nao", Item("1", "Pao de queijo", 2.5, 2))
+        Configuracoes.Sat_Busca_Automatica = "Sim"
+        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216140000'")) = "Erro"))
+        Assert.Contains("Rejeicao", CStr(Banco.Valor("select Mensagem_Retorno from tblXML_NFCe where CodigoVenda = '5120261216140000'")))
+        Assert.Equal("Aguardando", Banco.Valor("select Situacao from tblGeradoXmlVenda where CodigoVenda = '5120261216140000'"))
+    End Sub
+
+End Class

@@ -1,0 +1,72 @@
+''' <summary>
+''' The NFC-e XML as GerarXml_NFCe writes it for a pending sale, read back from tblXML_NFCe.
+''' </summary>
+Public Class GeradorNFCeTestes
+
+    Private ReadOnly Nfe As XNamespace = "http://www.portalfiscal.inf.br/nfe"
+
+    Private Function GerarXml(ByVal codigoVenda As String, ParamArray itens As Tuple(Of String, String, Double, Double)()) As XElement
+        InserirVenda(codigoVenda, "Nao", itens)
+        Configuracoes.Sat_Busca_Automatica = "Sim"
+        Assert.True(Buscar(Function() CInt(Banco.Valor("select count(*) from tblXML_NFCe where CodigoVenda = @p0", codigoVenda)) > 0))
+        Return XElement.Parse(CStr(Banco.Valor("select XmlGerado from tblXML_NFCe where CodigoVenda = @p0", codigoVenda)))
+    End Function
+
+    Private Function Icms(ByVal xml As XElement, ByVal numeroItem As Integer) As XElement
+        Return xml.Descendants(Nfe + "det").Single(Function(d) d.@nItem = numeroItem.ToString).Descendants(Nfe + "ICMS").Single().Elements().Single()
+    End Function
+
+    <Fact>
+    Public Sub ChaveDeAcessoComDigitoVerificador()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Dim xml = GerarXml("5120261216200000", Item("1", "Pao de queijo", 2.5, 4))
+        Dim chaveGerada As String = CStr(Banco.Valor("select chaveAcesso from tblXML_NFCe where CodigoVenda = '5120261216200000'"))
+        Assert.Matches("^35" & Now.ToString("yyMM") & Cnpj & "65001000000001\d{10}$", chaveGerada)
+        Assert.Equal(DigitoVerificador(chaveGerada.Substring(0, 43)).ToString, chaveGerada.Substring(43))
+        Assert.Equal("NFe" & chaveGerada, xml.Element(Nfe + "infNFe").@Id)
+        Assert.Equal(chaveGerada.Substring(43), xml.Descendants(Nfe + "cDV").Single().Value)
+    End Sub
+
+    <Fact>
+    Public Sub GruposDeIcmsEImpostosAproximados()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        InserirIbpt()
+        InserirProduto("1", "201 - Tributada pelo Simples Nacional com permissão de crédito e com cobrança do ICMS por ST",
+                       "AliquotaAplicavelCalculoCredito", 1.25, "Credito_ICMS_Aproveitado", 0.15)
+        InserirProduto("2", "900 - Outros", "MargemValorAdic_ICMS_ST", 40, "Reducao_BC_ICMS_ST", 10)
+        InserirProduto("3", "30 - Isenta ou não tributada e com cobrança do ICMS por ST", "Relativo_FCP_ST", 2, "Valor_ICMS_FCP_ST", 1.23)
+        InserirProduto("4", "51 - Diferimento")
+        InserirProduto("5", "70 - Com redução de base de cálculo e cobrança do ICMS por ST")
+        Dim xml = GerarXml("5120261216210000", Item("1", "Agua", 3, 4), Item("2", "Suco", 7, 1), Item("3", "Bolo", 5, 1), Item("4", "Cafe", 1, 1), Item("5", "Leite", 2, 1))
+
+        Dim sn201 = Icms(xml, 1)
+        Assert.Equal("ICMSSN201", sn201.Name.LocalName)
+        Assert.Equal("201", sn201.Element(Nfe + "CSOSN").Value)
+        Assert.Equal("1.2500", sn201.Element(Nfe + "pCredSN").Value)
+
+        Dim sn900 = Icms(xml, 2)
+        Assert.Equal("ICMSSN900", sn900.Name.LocalName)
+        Assert.Equal("40.0000", sn900.Element(Nfe + "pMVAST").Value)
+        Assert.Equal("10.0000", sn900.Element(Nfe + "pRedBCST").Value)
+
+        Dim icms30 = Icms(xml, 3)
+        Assert.Equal("2.0000", icms30.Element(Nfe + "pFCPST").Value)
+        Assert.Equal("1.2300", icms30.Element(Nfe + "vFCPST").Value)
+
+        For Each numeroItem In {4, 5}
+            Dim grupo = Icms(xml, numeroItem)
+            Assert.Single(grupo.Elements(Nfe + "modBC"))
+            Assert.Equal(If(numeroItem = 4, 0, 1), grupo.Elements(Nfe + "modBCST").Count)
+        Next
+
+        ' Each item's IBPT shares (13.45 federal, 18.00 state, 2.00 municipal), rounded, summed
+        ' over the sale: 12.00 + 7.00 + 5.00 + 1.00 + 2.00 = 27.00.
+        Dim totais = {13.45, 18, 2}.Select(Function(taxa) {12.0, 7, 5, 1, 2}.Sum(Function(valor) Math.Round(valor * taxa / 100, 2, MidpointRounding.AwayFromZero))).ToArray()
+        Assert.Contains(String.Format("Voce pagou aproximadamente: R$ {0:N2} trib. federais / R$ {1:N2} trib. estaduais / R$ {2:N2} trib. municipais.", totais(0), totais(1), totais(2)),
+                        xml.Descendants(Nfe + "infCpl").Single().Value)
+    End Sub
+
+End Class

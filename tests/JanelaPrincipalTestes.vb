@@ -1,0 +1,49 @@
+Imports System.Windows.Forms
+
+Public Class JanelaPrincipalTestes
+
+    ''' <summary>
+    ''' The main window's timer runs the searches in TEMPO ("T") and WHILE ("W") mode: a pending
+    ''' sale is authorized while the window shows the work, Parar stops new searches and Iniciar
+    ''' starts them again.
+    ''' </summary>
+    <Theory>
+    <InlineData("T")>
+    <InlineData("W")>
+    Public Sub JanelaAcompanhaAEmissao(ByVal modo As String)
+        PrepararInstalacao()
+        PrepararUniNFe()
+        Configuracoes.Emissao_While_ou_Tempo = modo
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Dim principal = Iniciar()
+        Try
+            Assert.Equal(If(modo = "T", "TEMPO", "WHILE"), principal.lblWhileTempo.Text)
+            Dim situacoes As New HashSet(Of String)
+            Dim autorizada = Function(codigo As String) CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = @p0", codigo)) = "Autorizado"
+            InserirVenda("5120261216150000", "Nao", Item("1", "Pao de queijo", 2.5, 2))
+            Dim acompanhar = Function(condicao As Func(Of Boolean)) Esperar(Function()
+                                                                                 situacoes.Add(principal.lblStatus.Text.TrimEnd("."c))
+                                                                                 Return condicao()
+                                                                             End Function, 90)
+            Assert.True(acompanhar(Function() autorizada("5120261216150000")))
+            Assert.True(acompanhar(Function() situacoes.Contains("Busca") AndAlso situacoes.Contains("Execultando")))
+            Esperar(Function() False, 2)
+            Assert.StartsWith(SituacaoDaBusca(), principal.lblStatus.Text)
+            Assert.Matches("^\d\d:\d\d:\d\d     -?\d+$", principal.lblHorario.Text)
+
+            principal.btnParar.PerformClick()
+            Assert.Equal("Parado", principal.lblAppSituacao.Text)
+            Esperar(Function() SituacaoDaBusca() <> "Busca", 10)
+            InserirVenda("5120261216160000", "Nao", Item("1", "Pao de queijo", 2.5, 1))
+            Esperar(Function() False, 5)
+            Assert.Equal(0, CInt(Banco.Valor("select count(*) from tblXML_NFCe where CodigoVenda = '5120261216160000'")))
+
+            principal.btnIniciar.PerformClick()
+            Assert.Equal("Iniciado", principal.lblAppSituacao.Text)
+            Assert.True(Esperar(Function() autorizada("5120261216160000"), 90))
+        Finally
+            Fechar(principal)
+        End Try
+    End Sub
+
+End Class

@@ -39,27 +39,12 @@ Module funcoesNfe
         Return If(resto < 2, 0, 11 - resto)
     End Function
 
-    Private Function ConexaoBanco() As SqlConnection
-        Return New SqlConnection("server = " & My.Settings.Sat_Local_Servidor & ";database = " & My.Settings.Sat_Nome_Banco & "; uid = " & My.Settings.Sat_Usuario_Banco & "; pwd = " & My.Settings.Sat_Senha_Banco)
-    End Function
-
     ''' <summary>
     ''' The tblXML_NFCe row of that access key gets Situacao = StatusNota and the message appended
     ''' to Mensagem_Retorno. Never throws.
     ''' </summary>
     Public Sub RegistrarRetornoErroNFCe(ByVal DataEntrada, ByVal HoraEntrada, ByVal DataSaida, ByVal HoraSaida, ByVal DataRetorno, ByVal chaveAcesso, ByVal Retorno, ByVal nProtocolo, ByVal CST, ByVal Origem, ByVal Tipo, ByVal StatusNota)
-        Try
-            Using con As SqlConnection = ConexaoBanco()
-                Dim Cmd As New SqlCommand("update tblXML_NFCe set Situacao = @Situacao, Mensagem_Retorno = isnull(Mensagem_Retorno, '') + @Mensagem_Retorno where chaveAcesso = @chaveAcesso", con)
-                Cmd.Parameters.AddWithValue("@Situacao", Convert.ToString(StatusNota))
-                Cmd.Parameters.AddWithValue("@Mensagem_Retorno", vbNewLine & Convert.ToString(Retorno))
-                Cmd.Parameters.AddWithValue("@chaveAcesso", Convert.ToString(chaveAcesso))
-                con.Open()
-                Cmd.ExecuteNonQuery()
-            End Using
-        Catch ex As Exception
-
-        End Try
+        RegistrarErro("update tblXML_NFCe set Situacao = @Situacao, Mensagem_Retorno = isnull(Mensagem_Retorno, '') + @Mensagem where chaveAcesso = @chave", StatusNota, Retorno, chaveAcesso)
     End Sub
 
     ''' <summary>
@@ -67,12 +52,16 @@ Module funcoesNfe
     ''' Historico. Never throws.
     ''' </summary>
     Public Sub RegistrarRetornoErroNFe(ByVal DataEntrada, ByVal HoraEntrada, ByVal DataSaida, ByVal HoraSaida, ByVal DataRetorno, ByVal chaveAcesso, ByVal Retorno, ByVal nProtocolo, ByVal CST, ByVal Origem, ByVal Tipo, ByVal StatusNota, ByVal DataHoraAtualizacao)
+        RegistrarErro("update tblNFe set Sistuacao_nfe = @Situacao, Historico = isnull(Historico, '') + @Mensagem where chave_nfe = @chave", StatusNota, Retorno, chaveAcesso)
+    End Sub
+
+    Private Sub RegistrarErro(ByVal strCmd, ByVal StatusNota, ByVal Retorno, ByVal chaveAcesso)
         Try
-            Using con As SqlConnection = ConexaoBanco()
-                Dim Cmd As New SqlCommand("update tblNFe set Sistuacao_nfe = @Sistuacao_nfe, Historico = isnull(Historico, '') + @Historico where chave_nfe = @chave_nfe", con)
-                Cmd.Parameters.AddWithValue("@Sistuacao_nfe", Convert.ToString(StatusNota))
-                Cmd.Parameters.AddWithValue("@Historico", vbNewLine & Convert.ToString(Retorno))
-                Cmd.Parameters.AddWithValue("@chave_nfe", Convert.ToString(chaveAcesso))
+            Using con As New SqlConnection("server = " & My.Settings.Sat_Local_Servidor & ";database = " & My.Settings.Sat_Nome_Banco & "; uid = " & My.Settings.Sat_Usuario_Banco & "; pwd = " & My.Settings.Sat_Senha_Banco)
+                Dim Cmd As New SqlCommand(strCmd, con)
+                Cmd.Parameters.AddWithValue("@Situacao", Convert.ToString(StatusNota))
+                Cmd.Parameters.AddWithValue("@Mensagem", vbNewLine & Convert.ToString(Retorno))
+                Cmd.Parameters.AddWithValue("@chave", Convert.ToString(chaveAcesso))
                 con.Open()
                 Cmd.ExecuteNonQuery()
             End Using

@@ -5,13 +5,8 @@ Public Class AcessoBancoDadosTestes
         Configuracoes.Usar_BancoDados_Diferentes = ""
         Configuracoes.Sat_Dias_Pesquisas = "3"
         Configuracoes.Sat_MinutosPesquisa = ""
+        GravarArquivoAcesso(NomeBanco)
         Using formulario As New FormBancoDados()
-            formulario.txbLocalServidor.Text = Servidor
-            formulario.txbNomeBancoDados.Text = NomeBanco
-            formulario.txbUsuarioBancoDados.Text = Usuario
-            formulario.txbSenhaBancoDados.Text = Senha
-            Chamar(formulario, "RegistrarAcessoAoBanco")
-
             Dim texto As String = File.ReadAllText("C:/Taltedex_/Banco/AcessoBancoDadosSat.txt")
             Assert.Equal(11, File.ReadAllLines("C:/Taltedex_/Banco/AcessoBancoDadosSat.txt").Length)
             Assert.DoesNotContain(Senha, texto)

@@ -27,13 +27,7 @@ Public Class BancoDadosTestes
     <Fact>
     Public Sub BancoConfiguradoQueNaoExiste()
         PrepararInstalacao()
-        Using formulario As New FormBancoDados()
-            formulario.txbLocalServidor.Text = Servidor
-            formulario.txbNomeBancoDados.Text = "BancoQueNaoExiste"
-            formulario.txbUsuarioBancoDados.Text = Usuario
-            formulario.txbSenhaBancoDados.Text = Senha
-            Chamar(formulario, "RegistrarAcessoAoBanco")
-        End Using
+        GravarArquivoAcesso("BancoQueNaoExiste")
         Dim principal = Iniciar()
         Try
             Assert.Equal("Conectado mas o" & vbNewLine & "banco de dados Não encontrado!", principal.lblConexao.Text)

@@ -26,9 +26,16 @@ Friend Module Janela
             .Sat_Usuario_Banco = Usuario
             .Sat_Senha_Banco = Senha
         End With
+        GravarArquivoAcesso(NomeBanco)
+    End Sub
+
+    ''' <summary>
+    ''' The database access file as the Banco de dados dialog writes it.
+    ''' </summary>
+    Public Sub GravarArquivoAcesso(ByVal nomeBancoDados As String)
         Using formulario As New FormBancoDados()
             formulario.txbLocalServidor.Text = Servidor
-            formulario.txbNomeBancoDados.Text = NomeBanco
+            formulario.txbNomeBancoDados.Text = nomeBancoDados
             formulario.txbUsuarioBancoDados.Text = Usuario
             formulario.txbSenhaBancoDados.Text = Senha
             Chamar(formulario, "RegistrarAcessoAoBanco")

@@ -62,6 +62,35 @@ Public Class EmissaoNFCeTestes
         Assert.True(File.Exists(Configuracoes.PastaUniNFeCNPJ.Replace("\", "/") & "/BackupRetorno/" & chaveVenda & "-sit.xml"))
     End Sub
 
+    ''' <summary>
+    ''' A 'Rei' sale whose NFC-e UniNFe authorized while its record stayed 'Enviado': the
+    ''' authorized file is found and recorded, and nothing is sent again.
+    ''' </summary>
+    <Fact>
+    Public Sub VendaJaAutorizadaNaoEEmitidaDeNovo()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        Configuracoes.Sat_Busca_Automatica = "Nao"
+        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirVenda("5120261216170000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
+        Dim chaveVenda = Chave("65", 9)
+        Dim nfce = "<NFe xmlns=""http://www.portalfiscal.inf.br/nfe""><infNFe Id=""NFe" & chaveVenda & """ versao=""4.00""><ide><mod>65</mod></ide></infNFe></NFe>"
+        Banco.Executar("insert into tblXML_NFCe (CodigoVenda, NumeroExtrato, serie, Situacao, chaveAcesso, XmlGerado, DataHoraAtualizacao) values ('5120261216170000', '9', '1', 'Enviado', @p0, @p1, @p2)",
+                       chaveVenda, nfce, Now.ToString("yyyy-MM-dd HH:mm:ss"))
+        ' The earlier send, which UniNFe answered after the program had stopped waiting.
+        IniciarUniNFe()
+        File.WriteAllText(Configuracoes.PastaUniNFeEnvio.Replace("\", "/") & "/" & chaveVenda & "-nfe.xml", nfce)
+        Dim autorizados = Configuracoes.PastaUniNFeBackup.Replace("\", "/") & "/Autorizados/" & Now.ToString("yyyyMM") & "/" & chaveVenda
+        Assert.True(Esperar(Function() File.Exists(autorizados & "-procNFe.xml"), 20))
+        Dim protocolo = XElement.Load(autorizados & "-procNFe.xml").Descendants().First(Function(e) e.Name.LocalName = "nProt").Value
+
+        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216170000'")) = "Autorizado"))
+        Assert.Contains("<nProt>" & protocolo & "</nProt>", CStr(Banco.Valor("select XmlRetorno from tblXML_NFCe where CodigoVenda = '5120261216170000'")))
+        Assert.Equal(1, CInt(Banco.Valor("select count(*) from tblXML_NFCe where CodigoVenda = '5120261216170000'")))
+        ' UniNFe's log: the document reached it once, from the earlier send.
+        Assert.Single(File.ReadAllLines(Configuracoes.PastaUniNFe & "uninfe.log").Where(Function(linha) linha.Contains(chaveVenda & "-nfe.xml")))
+    End Sub
+
     <Fact>
     Public Sub VendaRejeitadaTemOErroRegistrado()
         PrepararInstalacao()

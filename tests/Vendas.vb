@@ -103,4 +103,12 @@ Friend Module Vendas
         Return If(soma Mod 11 < 2, 0, 11 - soma Mod 11)
     End Function
 
+    ''' <summary>
+    ''' UniNFe started before the program looks for it, as an install runs it.
+    ''' </summary>
+    Public Sub IniciarUniNFe()
+        Process.Start(New ProcessStartInfo("mono", """" & Configuracoes.PastaUniNFe & "uninfe.exe""") With {.UseShellExecute = False}).Dispose()
+        Assert.True(Esperar(Function() Process.GetProcessesByName("uninfe").Length > 0, 20))
+    End Sub
+
 End Module

@@ -110,4 +110,19 @@ Public Class EmissaoNFeTestes
         Assert.Equal("Erro", Banco.Valor("select Situacao from tblnfe_inutilizado where numero_nfe = 43"))
     End Sub
 
+    ''' <summary>
+    ''' A voiding whose reply never comes under the name the row expects: after the 180-second
+    ''' wait the row is left as it was, for the next pass.
+    ''' </summary>
+    <Fact>
+    Public Sub InutilizacaoSemRespostaFicaParaAProximaPassagem()
+        Preparar()
+        Banco.Executar("insert into tblnfe_inutilizado (serie_nfe, numero_nfe, chave_nfe, Situacao, descEvento, TextoEvento, NomeArquivo, NomeArquivoRetorno, NomeArquivoBackupAutorizado) values ('1', 51, '', 'Inutilizar', 'Falha', 'pedido', 'inu-51-ped-inu.xml', 'inu-51-retorno.xml', '')")
+        IniciarUniNFe()
+        Dim inicio As Date = Now
+        Buscar(Function() Now > inicio.AddSeconds(180), 1)
+        Assert.True(Now >= inicio.AddSeconds(180))
+        Assert.Equal("Inutilizar", Banco.Valor("select Situacao from tblnfe_inutilizado where numero_nfe = 51"))
+    End Sub
+
 End Class

@@ -42,10 +42,7 @@ Public Class BancoDadosTestes
         Dim unused = Configuracoes
         Using formulario As New FormBancoDados()
             formulario.Show()
-            formulario.txbLocalServidor.Text = Servidor
-            formulario.txbNomeBancoDados.Text = NomeBanco
-            formulario.txbUsuarioBancoDados.Text = Usuario
-            formulario.txbSenhaBancoDados.Text = Senha
+            PreencherAcesso(formulario, NomeBanco)
             Assert.Equal({"Conexão Com Banco " & NomeBanco & " realizada com sucesso!"}, Capturar(AddressOf formulario.Button1.PerformClick))
 
             formulario.txbSenhaBancoDados.Text = "SenhaErrada"
@@ -62,10 +59,7 @@ Public Class BancoDadosTestes
         For Each dias In {"3", "4"}
             Using formulario As New FormBancoDados()
                 formulario.Show()
-                formulario.txbLocalServidor.Text = Servidor
-                formulario.txbNomeBancoDados.Text = NomeBanco
-                formulario.txbUsuarioBancoDados.Text = Usuario
-                formulario.txbSenhaBancoDados.Text = Senha
+                PreencherAcesso(formulario, NomeBanco)
                 formulario.cbxDiasBuscas.Text = dias
                 formulario.cbxWhileOuTempo.Text = "TEMPO"
                 Assert.Empty(Capturar(AddressOf formulario.btnGravar.PerformClick))

@@ -1,12 +1,19 @@
 Public Class EmissaoNFCeTestes
 
-    <Fact>
-    Public Sub VendaPendenteDaBuscaAutomaticaEAutorizada()
+    ''' <summary>
+    ''' A configured install with UniNFe, one product, and the automatic search as given.
+    ''' </summary>
+    Private Sub Preparar(ByVal buscaAutomatica As String)
         PrepararInstalacao()
         PrepararUniNFe()
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Configuracoes.Sat_Busca_Automatica = buscaAutomatica
+        InserirProduto("1", ProdutoSimples)
+    End Sub
+
+    <Fact>
+    Public Sub VendaPendenteDaBuscaAutomaticaEAutorizada()
+        Preparar("Sim")
         InserirVenda("5120261216100000", "Nao", Item("1", "Pao de queijo", 2.5, 4))
-        Configuracoes.Sat_Busca_Automatica = "Sim"
         Buscar(Function() CInt(Banco.Valor("select count(*) from tblXML_NFCe where Situacao = 'Autorizado'")) > 0)
         Dim nota = Banco.Linhas("select Situacao, XmlRetorno, chaveAcesso, NumeroExtrato from tblXML_NFCe where CodigoVenda = '5120261216100000'")
         Assert.Equal("Autorizado", nota.Rows(0)("Situacao"))
@@ -16,23 +23,17 @@ Public Class EmissaoNFCeTestes
 
     <Fact>
     Public Sub VendaSatSimEAutorizada()
-        PrepararInstalacao()
-        PrepararUniNFe()
-        Configuracoes.Sat_Busca_Automatica = "Nao"
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Preparar("Nao")
         InserirVenda("5120261216110000", "Sim", Item("1", "Pao de queijo", 2.5, 2))
-        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216110000'")) = "Autorizado"))
+        Assert.True(Buscar(Function() SituacaoNFCe("5120261216110000") = "Autorizado"))
         Assert.Equal("Enviado", Banco.Valor("select Situacao from tblGeradoXmlVenda where CodigoVenda = '5120261216110000'"))
     End Sub
 
     <Fact>
     Public Sub VendaSatReiEAutorizada()
-        PrepararInstalacao()
-        PrepararUniNFe()
-        Configuracoes.Sat_Busca_Automatica = "Nao"
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Preparar("Nao")
         InserirVenda("5120261216120000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
-        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216120000'")) = "Autorizado"))
+        Assert.True(Buscar(Function() SituacaoNFCe("5120261216120000") = "Autorizado"))
         Dim venda = Banco.Linhas("select Situacao, Sat from tblGeradoXmlVenda where CodigoVenda = '5120261216120000'").Rows(0)
         Assert.Equal("Enviado", venda("Situacao"))
         ' Saving the authorized reply turns 'Rei' into 'Sim', so the sale leaves the 'Rei' search.
@@ -46,15 +47,12 @@ Public Class EmissaoNFCeTestes
     ''' </summary>
     <Fact>
     Public Sub VendaSatReiComRegistroConsultaAChave()
-        PrepararInstalacao()
-        PrepararUniNFe()
-        Configuracoes.Sat_Busca_Automatica = "Nao"
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Preparar("Nao")
         InserirVenda("5120261216130000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
         Dim chaveVenda = Chave("65", 7)
         Banco.Executar("insert into tblXML_NFCe (CodigoVenda, NumeroExtrato, serie, Situacao, chaveAcesso, XmlGerado, DataHoraAtualizacao) values ('5120261216130000', '7', '1', 'Enviado', @p0, '<NFe/>', @p1)",
                        chaveVenda, Now.ToString("yyyy-MM-dd HH:mm:ss"))
-        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216130000'")) = "Autorizado"))
+        Assert.True(Buscar(Function() SituacaoNFCe("5120261216130000") = "Autorizado"))
         Dim nota = Banco.Linhas("select chaveAcesso, NumeroExtrato, XmlRetorno from tblXML_NFCe where CodigoVenda = '5120261216130000'").Rows(0)
         Assert.Equal(chaveVenda, nota("chaveAcesso"))
         Assert.Equal("7", nota("NumeroExtrato"))
@@ -68,10 +66,7 @@ Public Class EmissaoNFCeTestes
     ''' </summary>
     <Fact>
     Public Sub VendaJaAutorizadaNaoEEmitidaDeNovo()
-        PrepararInstalacao()
-        PrepararUniNFe()
-        Configuracoes.Sat_Busca_Automatica = "Nao"
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        Preparar("Nao")
         InserirVenda("5120261216170000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
         Dim chaveVenda = Chave("65", 9)
         Dim nfce = "<NFe xmlns=""http://www.portalfiscal.inf.br/nfe""><infNFe Id=""NFe" & chaveVenda & """ versao=""4.00""><ide><mod>65</mod></ide></infNFe></NFe>"
@@ -84,7 +79,7 @@ Public Class EmissaoNFCeTestes
         Assert.True(Esperar(Function() File.Exists(autorizados & "-procNFe.xml"), 20))
         Dim protocolo = XElement.Load(autorizados & "-procNFe.xml").Descendants().First(Function(e) e.Name.LocalName = "nProt").Value
 
-        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216170000'")) = "Autorizado"))
+        Assert.True(Buscar(Function() SituacaoNFCe("5120261216170000") = "Autorizado"))
         Assert.Contains("<nProt>" & protocolo & "</nProt>", CStr(Banco.Valor("select XmlRetorno from tblXML_NFCe where CodigoVenda = '5120261216170000'")))
         Assert.Equal(1, CInt(Banco.Valor("select count(*) from tblXML_NFCe where CodigoVenda = '5120261216170000'")))
         ' UniNFe's log: the document reached it once, from the earlier send.
@@ -93,13 +88,10 @@ Public Class EmissaoNFCeTestes
 
     <Fact>
     Public Sub VendaRejeitadaTemOErroRegistrado()
-        PrepararInstalacao()
+        Preparar("Sim")
         Banco.Executar("update tblDadosEmpresa set CnpjEmpresa = '1234567800019'")
-        PrepararUniNFe()
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
         InserirVenda("5120261216140000", "Nao", Item("1", "Pao de queijo", 2.5, 2))
-        Configuracoes.Sat_Busca_Automatica = "Sim"
-        Assert.True(Buscar(Function() CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = '5120261216140000'")) = "Erro"))
+        Assert.True(Buscar(Function() SituacaoNFCe("5120261216140000") = "Erro"))
         Assert.Contains("Rejeicao", CStr(Banco.Valor("select Mensagem_Retorno from tblXML_NFCe where CodigoVenda = '5120261216140000'")))
         Assert.Equal("Aguardando", Banco.Valor("select Situacao from tblGeradoXmlVenda where CodigoVenda = '5120261216140000'"))
     End Sub

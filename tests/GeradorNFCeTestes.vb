@@ -20,7 +20,7 @@ Public Class GeradorNFCeTestes
     Public Sub ChaveDeAcessoComDigitoVerificador()
         PrepararInstalacao()
         PrepararUniNFe()
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirProduto("1", ProdutoSimples)
         Dim xml = GerarXml("5120261216200000", Item("1", "Pao de queijo", 2.5, 4))
         Dim chaveGerada As String = CStr(Banco.Valor("select chaveAcesso from tblXML_NFCe where CodigoVenda = '5120261216200000'"))
         Assert.Matches("^35" & Now.ToString("yyMM") & Cnpj & "65001000000001\d{10}$", chaveGerada)

@@ -34,12 +34,16 @@ Friend Module Janela
     ''' </summary>
     Public Sub GravarArquivoAcesso(ByVal nomeBancoDados As String)
         Using formulario As New FormBancoDados()
-            formulario.txbLocalServidor.Text = Servidor
-            formulario.txbNomeBancoDados.Text = nomeBancoDados
-            formulario.txbUsuarioBancoDados.Text = Usuario
-            formulario.txbSenhaBancoDados.Text = Senha
+            PreencherAcesso(formulario, nomeBancoDados)
             Chamar(formulario, "RegistrarAcessoAoBanco")
         End Using
+    End Sub
+
+    Public Sub PreencherAcesso(ByVal formulario As FormBancoDados, ByVal nomeBancoDados As String)
+        formulario.txbLocalServidor.Text = Servidor
+        formulario.txbNomeBancoDados.Text = nomeBancoDados
+        formulario.txbUsuarioBancoDados.Text = Usuario
+        formulario.txbSenhaBancoDados.Text = Senha
     End Sub
 
     ''' <summary>

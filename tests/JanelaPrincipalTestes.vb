@@ -14,12 +14,12 @@ Public Class JanelaPrincipalTestes
         PrepararInstalacao()
         PrepararUniNFe()
         Configuracoes.Emissao_While_ou_Tempo = modo
-        InserirProduto("1", "102 - Tributada pelo Simples Nacional sem permissão de crédito")
+        InserirProduto("1", ProdutoSimples)
         Dim principal = Iniciar()
         Try
             Assert.Equal(If(modo = "T", "TEMPO", "WHILE"), principal.lblWhileTempo.Text)
             Dim situacoes As New HashSet(Of String)
-            Dim autorizada = Function(codigo As String) CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = @p0", codigo)) = "Autorizado"
+            Dim autorizada = Function(codigo As String) SituacaoNFCe(codigo) = "Autorizado"
             InserirVenda("5120261216150000", "Nao", Item("1", "Pao de queijo", 2.5, 2))
             Dim acompanhar = Function(condicao As Func(Of Boolean)) Esperar(Function()
                                                                                  situacoes.Add(principal.lblStatus.Text.TrimEnd("."c))

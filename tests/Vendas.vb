@@ -5,6 +5,7 @@
 Friend Module Vendas
 
     Public Const Ncm As String = "19052090"
+    Public Const ProdutoSimples As String = "102 - Tributada pelo Simples Nacional sem permissão de crédito"
 
     ''' <summary>
     ''' Points the settings at Pasta/uninfe/ through the program's own Configuração pastas code,
@@ -110,5 +111,9 @@ Friend Module Vendas
         Process.Start(New ProcessStartInfo("mono", """" & Configuracoes.PastaUniNFe & "uninfe.exe""") With {.UseShellExecute = False}).Dispose()
         Assert.True(Esperar(Function() Process.GetProcessesByName("uninfe").Length > 0, 20))
     End Sub
+
+    Public Function SituacaoNFCe(ByVal codigoVenda As String) As String
+        Return CStr(Banco.Valor("select Situacao from tblXML_NFCe where CodigoVenda = @p0", codigoVenda))
+    End Function
 
 End Module

@@ -88,6 +88,8 @@ continuar:
         Catch ex As Exception
             Exit Sub
         Finally
+            Me.Visible = True
+            Me.Enabled = True
         End Try
     End Sub
 
@@ -98,6 +100,7 @@ continuar:
         Catch ex As Exception
         Finally
             Me.Visible = True
+            Me.Enabled = True
         End Try
     End Sub
     ''' <summary>

@@ -459,7 +459,7 @@ Public Class FormBancoDados
     End Sub
 
     Private Sub btnReiniciar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReiniciar.Click
-
+        Form1.Restart()
     End Sub
 
     Private Sub btnSairSistema_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSairSistema.Click

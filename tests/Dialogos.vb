@@ -4,10 +4,11 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' Answers the program's message boxes and modal dialogs while an action runs, and tells what
 ''' they said. Under Mono a message box is a form whose text is in the field msgbox_text.
+''' Each is closed, or handed to fechar, which closes it through its own button.
 ''' </summary>
 Friend Module Dialogos
 
-    Public Function Capturar(ByVal acao As Action) As List(Of String)
+    Public Function Capturar(ByVal acao As Action, Optional ByVal fechar As Action(Of Form) = Nothing) As List(Of String)
         Dim mensagens As New List(Of String)
         Using relogio As New Timer With {.Interval = 100}
             AddHandler relogio.Tick, Sub()
@@ -15,7 +16,7 @@ Friend Module Dialogos
                                              If Not janela.Modal Then Continue For
                                              Dim texto = janela.GetType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
                                              mensagens.Add(If(texto Is Nothing, janela.Name, CStr(texto.GetValue(janela))))
-                                             janela.Close()
+                                             If fechar Is Nothing Then janela.Close() Else fechar(janela)
                                          Next
                                      End Sub
             relogio.Start()

@@ -46,4 +46,23 @@ Public Class JanelaPrincipalTestes
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The main window hides while a dialog of its menu is open and is shown and usable again
+    ''' when the dialog closes itself through its own button.
+    ''' </summary>
+    <Fact>
+    Public Sub JanelaVoltaDepoisDosDialogos()
+        PrepararInstalacao()
+        Dim principal = Iniciar()
+        Try
+            Capturar(AddressOf principal.BancoDeDadosToolStripMenuItem.PerformClick, Sub(dialogo) CType(dialogo, FormBancoDados).Button2.PerformClick())
+            Assert.True(principal.Visible AndAlso principal.Enabled)
+            Assert.Equal("Iniciado", principal.lblAppSituacao.Text)
+            Capturar(AddressOf principal.ConfiguraçãoPastasEmissorToolStripMenuItem.PerformClick, Sub(dialogo) CType(dialogo, FormNFe_Configuracao).btnSair.PerformClick())
+            Assert.True(principal.Visible AndAlso principal.Enabled)
+        Finally
+            Fechar(principal)
+        End Try
+    End Sub
+
 End Class

@@ -3,7 +3,8 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' Loads the Descricao/Definicao rows stored by SalvarConfiguracoes (tblConfiguracaoGeral) and by
 ''' FormBancoDados (tblConfiguracaoSat) back into the settings of the same name. Rows that name no
-''' setting are skipped.
+''' setting are skipped, and so is Sat_Busca_Automatica: the main window's box owns it and stores
+''' it in the settings alone (Buca_Atomatica_Padrao), so the row the dialog wrote may be older.
 ''' </summary>
 Module BuscarConfiguracaoGeral
 
@@ -23,7 +24,7 @@ Module BuscarConfiguracaoGeral
                 Using dr As SqlDataReader = Cmd.ExecuteReader()
                     While dr.Read()
                         Dim Descricao As String = dr("Descricao").ToString
-                        If My.Settings.Properties(Descricao) IsNot Nothing Then
+                        If My.Settings.Properties(Descricao) IsNot Nothing AndAlso Descricao <> "Sat_Busca_Automatica" Then
                             My.Settings(Descricao) = dr("Definicao").ToString
                         End If
                     End While

@@ -6,7 +6,7 @@ Public Class BancoDadosTestes
     Public Sub InicioComBancoConfigurado()
         PrepararInstalacao()
         Banco.Executar("insert into tblCadastroCaixa (NumeroPcTerminal, numcadcaixa, Monitorado, NomeSat) values ('PC01', '1', 'Sim', 'NCFe'), ('PC02', '2', '', ''), ('PC03', '3', 'Sim', 'NCFe')")
-        Banco.Executar("insert into tblConfiguracaoSat (Descricao, Definicao) values ('Sat_MinutosPesquisa', '45'), ('NaoEConfiguracao', 'x')")
+        Banco.Executar("insert into tblConfiguracaoSat (Descricao, Definicao) values ('Sat_MinutosPesquisa', '45'), ('NaoEConfiguracao', 'x'), ('Sat_Busca_Automatica', '')")
         Configuracoes.Sat_Nome_Banco = ""
         Configuracoes.Sat_MinutosPesquisa = "30"
 
@@ -18,6 +18,9 @@ Public Class BancoDadosTestes
             Assert.Equal({"1", "2", "3"}, principal.lstPDVs.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
             Assert.Equal({"1", "3"}, principal.lstPDVs.CheckedItems.Cast(Of ListViewItem).Select(Function(i) i.Text))
             Assert.Equal("45", Configuracoes.Sat_MinutosPesquisa)
+            ' The box of the main window keeps its own choice, which the search follows.
+            Assert.True(principal.cbxBuscarAutomatico.Checked)
+            Assert.Equal("Sim", Configuracoes.Sat_Busca_Automatica)
             Assert.Equal(Cnpj, Configuracoes.cnpjEmpresa)
         Finally
             Fechar(principal)

@@ -47,7 +47,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             
             
         Catch ex As Exception
-            
+            ' A failed load or update shows as Falha in the main window.
+            Status_FuncaoNFCe = "Falha"
         Finally
             ' A new connection is made on each call, so disposing it here leaves none open between
             ' calls.
@@ -90,7 +91,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             
             
         Catch ex As Exception
-            
+            ' A failed load or update shows as Falha in the main window.
+            Status_FuncaoNFCe = "Falha"
         Finally
             If con IsNot Nothing Then con.Dispose()
             

@@ -562,9 +562,10 @@ Module FuncoesNFCe_UniNFe_TempoBusca
                                             Status_FuncaoNFCe = "Emitir"
                                             ' The shared nProt_NFe, NumeroNFCe, serie_nfe and
                                             ' Chave_Acesso_NFCe are set from this row before the
-                                            ' call, so nothing from a previous document is left in
-                                            ' them.
+                                            ' call, and the NFC-e's CodigoVenda is cleared, so
+                                            ' nothing from a previous document is left in them.
                                             nProt_NFe = ""
+                                            CodigoVenda = ""
                                             NumeroNFCe = numero_nfe_
                                             serie_nfe = serie_nfe_
                                             Chave_Acesso_NFCe = chave_nfe

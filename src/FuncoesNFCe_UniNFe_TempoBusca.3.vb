@@ -12,9 +12,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
     ''' <summary>
     ''' Writes the cancellation request to the gateway's send folder, then polls up to 180 seconds
     ''' for the reply or error file. It records the outcome in tblNFe_Cancelamento, and also in
-    ''' tblnfe when accepted. The parameters are untyped. A status_nfe_ of "Erro ao cancelar"
-    ''' enables reading an earlier archived reply. All exceptions are swallowed, so the outcome is
-    ''' visible only in the database.
+    ''' tblnfe when accepted; with no reply by then it records the timeout. The parameters are
+    ''' untyped. A status_nfe_ of "Erro ao cancelar" enables reading an earlier archived reply.
+    ''' Exceptions are swallowed; a failed update sets Status_FuncaoNFCe to "Falha".
     ''' </summary>
     Private Sub CancelamentoNFe(ByVal TextoCancelamento, ByVal NomeArquivo, ByVal NomeArquivoRetorno, ByVal NomeArquivoBackupAutorizado, numero_nfe, ByVal status_nfe_)
         ' A failure while writing the request ends the routine silently.
@@ -36,9 +36,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             Dim RetornoCancelamento As String = ""
             Dim stat_ As String = ""
 
-            ' The loop ends only when a pass moves tempoEsperado into the past, when 180 seconds
-            ' have elapsed, or through Exit Sub on a failed update.
-            While tempoEsperado >= Now
+            ' The loop ends when a pass with a result moves tempoEsperado into the past, or
+            ' through Exit Sub on a failed update. Once 180 seconds have elapsed with no result,
+            ' one more pass records TempoExpirou.
+            While tempoEsperado >= Now Or RetornoCancelamento = ""
+                If tempoEsperado < Now And RetornoCancelamento = "" Then RetornoCancelamento = "TempoExpirou"
                 Try
 
                     Dim CaminhoPastaAutorizados As String
@@ -222,7 +224,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                             ' The reply is deleted whether or not it was accepted, so later passes
                             ' cannot find it again. Only an accepted reply survives, as the backup
-                            ' copy that the update below and the retry path read.
+                            ' copy that the update below stores and the retry path reads.
                             My.Computer.FileSystem.DeleteFile(Arquivo_Retorno_)
                         Catch ex As Exception
 
@@ -435,18 +437,16 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                     End If
 
-                    ' Any value other than TempoExpirou takes this branch. That includes the empty
-                    ' string left by a pass that has not found a reply file yet, so such a pass
-                    ' also reaches the backup load and the update below.
-                    If RetornoCancelamento <> "TempoExpirou" Then
+                    ' A pass that has no result yet records nothing, and the next pass looks
+                    ' again. Cancelado and Erro ao cancelar take the first update below.
+                    If RetornoCancelamento = "" Then
+
+                    ElseIf RetornoCancelamento <> "TempoExpirou" Then
                         Dim arquivoRetorno As String = CaminhoPastaRetorno & "\" & NomeArquivoBackupAutorizado
                         Dim ArquivoRetornoBackup = ""
 
-                        ' The backup file is read even when the result is not Cancelado. When it
-                        ' is missing, Load throws and the Catch at the end of the loop body
-                        ' swallows it. No update runs for that pass, and polling continues until
-                        ' the deadline.
-                        Dim xml As XElement = XElement.Load(Arquivo_Retorno_Backup)
+                        ' Only an accepted reply has a backup copy, so only then is it read.
+                        Dim xml As XElement = If(RetornoCancelamento = "Cancelado", XElement.Load(Arquivo_Retorno_Backup), Nothing)
                         Dim XmlRetornoNota As String = ""
 
 
@@ -509,7 +509,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             dr = Cmd.ExecuteReader()
                         Catch ex As Exception
                             ' A failed open or update leaves the whole routine, not just this
-                            ' pass. Finally still closes the connection first.
+                            ' pass, and shows as Falha. Finally still closes the connection first.
+                            Status_FuncaoNFCe = "Falha"
                             Exit Sub
                         Finally
                             con.Close()
@@ -547,6 +548,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             con.Open()
                             dr = Cmd.ExecuteReader()
                         Catch ex As Exception
+                            Status_FuncaoNFCe = "Falha"
                             Exit Sub
                         Finally
                             con.Close()

@@ -32,9 +32,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             Dim sequencia_evento As String = ""
             Dim DataRegistroEvento As String = Now.ToString("yyyy-MM-dd HH:mm:ss")
             ' Any exception inside a pass is swallowed by the inner Catch, and the loop tries
-            ' again. The loop ends only when tempo falls behind the clock, either at the
-            ' 180-second deadline or because a branch below moved tempo into the past.
-            While tempo >= Now
+            ' again. The loop ends when a branch below has a result and moved tempo into the
+            ' past; once 180 seconds have passed with no result, one more pass records
+            ' TempoExpirou.
+            While tempo >= Now Or Situacao_Venda = ""
+                If tempo < Now And Situacao_Venda = "" Then Situacao_Venda = "TempoExpirou"
                 Try
                     Dim Data_Retorno As Date = Now
                     ' The month folder name is taken from the clock on each pass, as year then
@@ -211,9 +213,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             Catch ex As Exception
                             End Try
                         Next
-                        ' The reply is archived only on cStat 135 but deleted in every case. If
-                        ' loading or saving throws, the delete is skipped and the same file is
-                        ' read again on the next pass.
+                        ' The reply is archived only on cStat 135, for the update below and the
+                        ' retry path, but deleted in every case. If loading or saving throws, the
+                        ' delete is skipped and the same file is read again on the next pass.
                         Try
                             Dim xml_retorno As XElement
                             xml_retorno = XElement.Load(ArquivoRetorno)
@@ -435,10 +437,15 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                     End If
 
 
-                    If Not Situacao_Venda = "TempoExpirou" Then
+                    ' A pass that has no result yet records nothing, and the next pass looks
+                    ' again.
+                    If Situacao_Venda = "" Then
+
+                    ElseIf Not Situacao_Venda = "TempoExpirou" Then
                         Dim arquivoBackupAutorizado As String = PastaRetorno & "\" & NomeArquivoBackupAutorizado
                         Dim texto_xml_completo_autorizado As String = ""
-                        Dim xXml1 As XElement = XElement.Load(ArquivoBackupRetorno)
+                        ' Only a confirmed reply has a backup copy, so only then is it read.
+                        Dim xXml1 As XElement = If(Situacao_Venda = "Confirmado", XElement.Load(ArquivoBackupRetorno), Nothing)
                         Dim texto_autorizado As String = ""
                         If Situacao_Venda = "Confirmado" Then
                             texto_autorizado = xXml1.ToString
@@ -486,11 +493,12 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                             ' The UPDATE runs when ExecuteReader is called. The reader is left in
                             ' the shared dr field, and the Finally closes the connection. On
-                            ' failure, Exit Sub leaves the wait loop at once, and the Finally
-                            ' still runs.
+                            ' failure, Exit Sub leaves the wait loop at once, shown as Falha, and
+                            ' the Finally still runs.
                             dr = Cmd.ExecuteReader()
 
                         Catch ex As Exception
+                            Status_FuncaoNFCe = "Falha"
                             Exit Sub
                         Finally
                             con.Close()
@@ -523,6 +531,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             dr = Cmd.ExecuteReader()
 
                         Catch ex As Exception
+                            Status_FuncaoNFCe = "Falha"
                             Exit Sub
                         Finally
                             con.Close()
@@ -603,9 +612,10 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             Cmd.ExecuteNonQuery()
 
         Catch ex As Exception
+            Status_FuncaoNFCe = "Falha"
         Finally
-            ' Dispose in the Finally releases the connection even when the update fails. The
-            ' exception itself is swallowed, so the caller gets no signal.
+            ' Dispose in the Finally releases the connection even when the update fails, which
+            ' shows as Falha.
             con.Dispose()
 
         End Try
@@ -628,6 +638,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             End If
             Cmd.ExecuteNonQuery()
         Catch ex As Exception
+            Status_FuncaoNFCe = "Falha"
         Finally
             con.Dispose()
 

@@ -299,10 +299,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                 For Each Lote As FileInfo In filesErr
                     Try
                         ' The current key's -nfe.err is checked first, whichever .err file is
-                        ' being iterated, so the first iteration consumes it and ends the run.
+                        ' being iterated, so the first iteration consumes it, under its own
+                        ' name, and ends the run.
                         Dim ArquivoLote As String = Diretorio_nfe_Retorno & "\" & Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe & "-nfe.err"
                         Dim ArquivoLoteBackup As String = Diretorio_nfe_BackupRetorno & "\" & Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe & "-nfe.err"
-                        Dim nameRetornoErr As String = Lote.Name
+                        Dim nameRetornoErr As String = Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe & "-nfe.err"
                         If System.IO.File.Exists(ArquivoLote) = True Then
                             Using objReader As StreamReader = System.IO.File.OpenText(ArquivoLote)
                                 ConteudotextoErro = objReader.ReadToEnd()
@@ -342,15 +343,13 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             ' Erro after the loop.
                             Rodando = ""
                         Else
-                            ' Otherwise only names ending in "-pro-rec.err" are handled. For
+                            ' Otherwise only the current key's "-pro-rec.err" is handled. For
                             ' example, "123-pro-rec.err" gives UltimoNome "123". Any other name
-                            ' keeps its full text, the rebuilt path doesn't exist, and the file is
-                            ' left alone. The error is recorded against the current access key
-                            ' whatever prefix the file has.
+                            ' or key is left alone, for the note it belongs to.
                             Dim UltimoNome As String = Lote.Name.Replace("-pro-rec.err", "")
                             Dim Arquivo_Err As String = Diretorio_nfe_Retorno & "\" & UltimoNome & "-pro-rec.err"
                             Dim Arquivo_Err_Backup As String = Diretorio_nfe_BackupRetorno & "\" & UltimoNome & "-pro-rec.err"
-                            If System.IO.File.Exists(Arquivo_Err) = True Then
+                            If UltimoNome = Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe AndAlso System.IO.File.Exists(Arquivo_Err) = True Then
                                 Using objReader As StreamReader = System.IO.File.OpenText(Arquivo_Err)
                                     ConteudotextoErro = objReader.ReadToEnd()
                                 End Using

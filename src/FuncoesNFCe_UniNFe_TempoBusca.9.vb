@@ -206,9 +206,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                     End If
 
                 Catch ex As Exception
-                    ' A null column throws on the cast, and resetting Achou then discards matches
-                    ' counted on earlier rows.
-                    Achou = 0
+                    ' A null column throws on the cast and skips that row; matches counted on
+                    ' earlier rows stay.
                 End Try
             Next
 
@@ -245,147 +244,153 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             X_Situacao_Uni = ""
 
             For i As Integer = 0 To ds4.Tables("tblXML_NFCe").Rows.Count - 1
-                X_Situacao_Uni = ds4.Tables("tblXML_NFCe").Rows(i)("Situacao")
+                Try
+                    X_Situacao_Uni = ds4.Tables("tblXML_NFCe").Rows(i)("Situacao")
 
-                ' This holds DataHoraAtualizacao. A null value throws here, outside any inner Try,
-                ' and the function returns False.
-                Dim XmlRetorno As String = ds4.Tables("tblXML_NFCe").Rows(i)("DataHoraAtualizacao")
-                Dim ChaveAcesso As String = ds4.Tables("tblXML_NFCe").Rows(i)("ChaveAcesso")
-                Dim NumeroExtrato As String = ds4.Tables("tblXML_NFCe").Rows(i)("NumeroExtrato")
-                Dim serie As Integer = ds4.Tables("tblXML_NFCe").Rows(i)("serie")
-                Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe = ChaveAcesso
-                NumeroNFCe = NumeroExtrato
-                txtserie = serie
-
-
-                Dim DataEnvio As Date = XmlRetorno
-                Dim PastaEnvio As String = DataEnvio.ToString("yyyyMM")
-                Dim PastaEOUTRA As String = My.Settings.PastaUniNFeCNPJ & "\Backup\Autorizados\" & PastaEnvio
+                    ' This holds DataHoraAtualizacao. A null value throws here, into the Catch
+                    ' below.
+                    Dim XmlRetorno As String = ds4.Tables("tblXML_NFCe").Rows(i)("DataHoraAtualizacao")
+                    Dim ChaveAcesso As String = ds4.Tables("tblXML_NFCe").Rows(i)("ChaveAcesso")
+                    Dim NumeroExtrato As String = ds4.Tables("tblXML_NFCe").Rows(i)("NumeroExtrato")
+                    Dim serie As Integer = ds4.Tables("tblXML_NFCe").Rows(i)("serie")
+                    Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe = ChaveAcesso
+                    NumeroNFCe = NumeroExtrato
+                    txtserie = serie
 
 
-                'PEGAR PASTAS'
-                Dim filtro As String = "*.xml"
-                ' The 44-digit access key holds the issue year at positions 2-3 and the month at
-                ' 4-5, so a key starting 352403 gives "01/03/24", which parses to March 2024. The
-                ' conversion on the next line relies on a day-first culture such as pt-BR.
-                Dim pesquisa As String = "01/" & Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe.Substring(4, 2) & "/" & Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe.Substring(2, 2)
+                    Dim DataEnvio As Date = XmlRetorno
+                    Dim PastaEnvio As String = DataEnvio.ToString("yyyyMM")
+                    Dim PastaEOUTRA As String = My.Settings.PastaUniNFeCNPJ & "\Backup\Autorizados\" & PastaEnvio
 
-                Dim DataDestino As Date = pesquisa
-                Dim PastaDestino = DataDestino.ToString("yyyyMM")
 
-                Dim Pasta_Atual As String = Now.ToString("yyyyMM")
+                    'PEGAR PASTAS'
+                    Dim filtro As String = "*.xml"
+                    ' The 44-digit access key holds the issue year at positions 2-3 and the month at
+                    ' 4-5, so a key starting 352403 gives "01/03/24", which parses to March 2024. The
+                    ' conversion on the next line relies on a day-first culture such as pt-BR.
+                    Dim pesquisa As String = "01/" & Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe.Substring(4, 2) & "/" & Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe.Substring(2, 2)
 
-                ' The first 34 digits are UF, year-month, CNPJ, model, series and number, leaving
-                ' out emission type, random code and check digit, so files are matched on this
-                ' prefix. A key shorter than 34 characters throws here and the function returns
-                ' False.
-                Dim PD_L As String = Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe.Substring(0, 34)
+                    Dim DataDestino As Date = pesquisa
+                    Dim PastaDestino = DataDestino.ToString("yyyyMM")
 
-                Dim Pasta01 As String = "Autorizados" & "\" & PastaDestino
-                Dim Pasta02 As String = "Autorizados" & "\" & Pasta_Atual
+                    Dim Pasta_Atual As String = Now.ToString("yyyyMM")
 
-                ' Four folders in search order: backup Autorizados for the key's issue month,
-                ' backup Autorizados for the current month, backup return, and return. They are
-                ' joined with CRLF, split on CR, and the LF is removed below.
-                Dim DiretorioUNI As String = My.Settings.PastaUniNFeBackup & "\" & Pasta01 & vbNewLine & _
-                    My.Settings.PastaUniNFeBackup & "\" & Pasta02 & vbNewLine & _
-                    My.Settings.PastaUniNFeBackupRetorno & vbNewLine & My.Settings.PastaUniNFeRetorno
+                    ' The first 34 digits are UF, year-month, CNPJ, model, series and number, leaving
+                    ' out emission type, random code and check digit, so files are matched on this
+                    ' prefix. A key shorter than 34 characters throws here, into the Catch below.
+                    Dim PD_L As String = Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe.Substring(0, 34)
 
-                Dim stringDividida As String = DiretorioUNI
-                Dim stringDividida2 As String() = stringDividida.Split(ControlChars.Cr)
+                    Dim Pasta01 As String = "Autorizados" & "\" & PastaDestino
+                    Dim Pasta02 As String = "Autorizados" & "\" & Pasta_Atual
 
-                Dim contagem = 0
+                    ' Four folders in search order: backup Autorizados for the key's issue month,
+                    ' backup Autorizados for the current month, backup return, and return. They are
+                    ' joined with CRLF, split on CR, and the LF is removed below.
+                    Dim DiretorioUNI As String = My.Settings.PastaUniNFeBackup & "\" & Pasta01 & vbNewLine & _
+                        My.Settings.PastaUniNFeBackup & "\" & Pasta02 & vbNewLine & _
+                        My.Settings.PastaUniNFeBackupRetorno & vbNewLine & My.Settings.PastaUniNFeRetorno
 
-                For Each text As String In stringDividida2
+                    Dim stringDividida As String = DiretorioUNI
+                    Dim stringDividida2 As String() = stringDividida.Split(ControlChars.Cr)
 
-                    Dim Diretorio As String = text.Replace(vbLf, "")
+                    Dim contagem = 0
 
-                    Dim AchePasta As List(Of FileInfo)
-                    ' Directory.GetFiles throws for a missing folder. That exception is not caught
-                    ' in this loop, so the function returns False without querying the
-                    ' transmitter.
-                    AchePasta = LocalizarArquivosXML(Diretorio, IO.SearchOption.TopDirectoryOnly, filtro, PD_L)
+                    For Each text As String In stringDividida2
 
-                    For Each arquivo As FileInfo In AchePasta
-                        Dim NomeArquivo = arquivo.Name
-                        Dim ExtensaoArquivo = arquivo.Extension
-                        Dim Achou__ = 0
-                        ' Keeps everything after the first hyphen: "<key>-procNFe.xml" yields
-                        ' "procNFe.xml" and "<key>-nfe.xml" yields "nfe.xml". A name without a
-                        ' hyphen yields "" and is skipped.
-                        Dim palavras() As String = NomeArquivo.Split(New Char() {"-"c})
-                        Dim VariavelXml = ""
+                        Dim Diretorio As String = text.Replace(vbLf, "")
+
+                        Dim AchePasta As New List(Of FileInfo)
+                        ' Directory.GetFiles throws for a missing folder, such as a month with no
+                        ' files yet; that folder is skipped and the others are still searched.
+                        Try
+                            AchePasta = LocalizarArquivosXML(Diretorio, IO.SearchOption.TopDirectoryOnly, filtro, PD_L)
+                        Catch ex As Exception
+                        End Try
+
+                        For Each arquivo As FileInfo In AchePasta
+                            Dim NomeArquivo = arquivo.Name
+                            Dim ExtensaoArquivo = arquivo.Extension
+                            Dim Achou__ = 0
+                            ' Keeps everything after the first hyphen: "<key>-procNFe.xml" yields
+                            ' "procNFe.xml" and "<key>-nfe.xml" yields "nfe.xml". A name without a
+                            ' hyphen yields "" and is skipped.
+                            Dim palavras() As String = NomeArquivo.Split(New Char() {"-"c})
+                            Dim VariavelXml = ""
                        
-                        For Each s As String In palavras
-                            Dim Valor_Atual = s
-                            If Achou__ > 0 Then
-                                If VariavelXml = "" Then
-                                    VariavelXml = Valor_Atual
-                                Else
-                                    VariavelXml = VariavelXml & "-" & Valor_Atual
+                            For Each s As String In palavras
+                                Dim Valor_Atual = s
+                                If Achou__ > 0 Then
+                                    If VariavelXml = "" Then
+                                        VariavelXml = Valor_Atual
+                                    Else
+                                        VariavelXml = VariavelXml & "-" & Valor_Atual
+                                    End If
                                 End If
+                                Achou__ += 1
+                            Next
+                            VariavelXml = VariavelXml
+
+
+                            ' A signed nfe.xml is stored but not counted as found, so the search still
+                            ' goes on to the transmitter query.
+                            If VariavelXml = "nfe.xml" Then
+                                Try
+                                    Dim Arquivo__ = Diretorio & "\" & NomeArquivo
+                                    Dim arquivo2 As New System.IO.FileInfo(Arquivo__)
+                                    If arquivo2.Exists = True Then
+                                        SalvarXML_Assinada(Arquivo__)
+                                    Else
+
+                                    End If
+
+
+                                Catch ex As Exception
+
+                                End Try
+                            ElseIf VariavelXml = "procNFe.xml" Then
+
+                                Try
+                                    Dim Arquivo__ = Diretorio & "\" & NomeArquivo
+
+                                    Dim NovoArquivoNomeChave As String = NomeArquivo.Replace("-procNFe.xml", "")
+
+                                    ' Replaces the shared key with the one in the file name,
+                                    ' overwriting the value taken from the database row.
+                                    Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe = NovoArquivoNomeChave
+
+                                    Dim arquivo2 As New System.IO.FileInfo(Arquivo__)
+                                    If arquivo2.Exists = True Then
+                                        SalvarXML_Retorno(Arquivo__)
+                                        Achou += 1
+
+                                        Dim xDoc As XElement = XElement.Load(Arquivo__)
+                                        Dim TextoStringXML As String = xDoc.ToString
+
+                                        LerXMLRetorno(TextoStringXML)
+
+
+                                        CodigoRetorno = "100"
+
+                                    End If
+
+                                Catch ex As Exception
+
+                                End Try
+
+                            Else
+
                             End If
-                            Achou__ += 1
-                        Next
-                        VariavelXml = VariavelXml
-
-
-                        ' A signed nfe.xml is stored but not counted as found, so the search still
-                        ' goes on to the transmitter query.
-                        If VariavelXml = "nfe.xml" Then
-                            Try
-                                Dim Arquivo__ = Diretorio & "\" & NomeArquivo
-                                Dim arquivo2 As New System.IO.FileInfo(Arquivo__)
-                                If arquivo2.Exists = True Then
-                                    SalvarXML_Assinada(Arquivo__)
-                                Else
-
-                                End If
-
-
-                            Catch ex As Exception
-
-                            End Try
-                        ElseIf VariavelXml = "procNFe.xml" Then
-
-                            Try
-                                Dim Arquivo__ = Diretorio & "\" & NomeArquivo
-
-                                Dim NovoArquivoNomeChave As String = NomeArquivo.Replace("-procNFe.xml", "")
-
-                                ' Replaces the shared key with the one in the file name,
-                                ' overwriting the value taken from the database row.
-                                Gerar_NFCe_CupomFiscal.Chave_Acesso_NFCe = NovoArquivoNomeChave
-
-                                Dim arquivo2 As New System.IO.FileInfo(Arquivo__)
-                                If arquivo2.Exists = True Then
-                                    SalvarXML_Retorno(Arquivo__)
-                                    Achou += 1
-
-                                    Dim xDoc As XElement = XElement.Load(Arquivo__)
-                                    Dim TextoStringXML As String = xDoc.ToString
-
-                                    LerXMLRetorno(TextoStringXML)
-
-
-                                    CodigoRetorno = "100"
-
-                                End If
-
-                            Catch ex As Exception
-
-                            End Try
-
-                        Else
-
-                        End If
                         
 
+                        Next
+
+                        contagem += 1
                     Next
 
-                    contagem += 1
-                Next
-
+                Catch ex As Exception
+                    ' A null column or a short key skips this row's folder search; the
+                    ' transmitter is still queried below.
+                End Try
             Next
 
 
@@ -513,11 +518,10 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         RetornoUniNFeUnica = ""
 
                         Dim Arquivo_XML As List(Of FileInfo)
-                        Arquivo_XML = LocalizarArquivos(DiretorioXMLRetornoUniNFe, IO.SearchOption.TopDirectoryOnly, filtro)
+                        Arquivo_XML = LocalizarArquivosXML(DiretorioXMLRetornoUniNFe, IO.SearchOption.TopDirectoryOnly, filtro, pesquisa_XML_Retorno)
 
-                        ' Every XML file in Retorno is processed, copied to BackupRetorno and
-                        ' deleted, whatever key it belongs to. The -sit.xml names built above do
-                        ' not filter it.
+                        ' Only this key's -sit.xml reply is processed, copied to BackupRetorno
+                        ' and deleted; replies for other keys stay in Retorno.
                         For Each arquivo As FileInfo In Arquivo_XML
                             Try
 

@@ -41,15 +41,19 @@ Public Class EmissaoNFCeTestes
     End Sub
 
     ''' <summary>
-    ''' A 'Rei' sale that already has its XML record: no authorized file is found, the situation
-    ''' query answers that the key is unknown, and the sale is issued again under the same key
-    ''' and number.
+    ''' A 'Rei' sale that already has its XML record, in a month for which UniNFe has not made its
+    ''' folder of authorized files yet: no authorized file is found, the situation query answers
+    ''' that the key is unknown, and the sale is issued again under the same key and number.
+    ''' Another key's reply waiting in Retorno is left there.
     ''' </summary>
     <Fact>
     Public Sub VendaSatReiComRegistroConsultaAChave()
         Preparar("Nao")
         InserirVenda("5120261216130000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
         Dim chaveVenda = Chave("65", 7)
+        Directory.Delete(Configuracoes.PastaUniNFeBackup.Replace("\", "/") & "/Autorizados/" & Now.ToString("yyyyMM"))
+        Dim outraResposta = Configuracoes.PastaUniNFeRetorno.Replace("\", "/") & "/" & Chave("65", 8) & "-sit.xml"
+        File.WriteAllText(outraResposta, "<retConsSitNFe xmlns=""http://www.portalfiscal.inf.br/nfe""><cStat>100</cStat><chNFe>" & Chave("65", 8) & "</chNFe></retConsSitNFe>")
         Banco.Executar("insert into tblXML_NFCe (CodigoVenda, NumeroExtrato, serie, Situacao, chaveAcesso, XmlGerado, DataHoraAtualizacao) values ('5120261216130000', '7', '1', 'Enviado', @p0, '<NFe/>', @p1)",
                        chaveVenda, Now.ToString("yyyy-MM-dd HH:mm:ss"))
         Assert.True(Buscar(Function() SituacaoNFCe("5120261216130000") = "Autorizado"))
@@ -58,6 +62,7 @@ Public Class EmissaoNFCeTestes
         Assert.Equal("7", nota("NumeroExtrato"))
         Assert.Contains("<cStat>100</cStat>", CStr(nota("XmlRetorno")))
         Assert.True(File.Exists(Configuracoes.PastaUniNFeCNPJ.Replace("\", "/") & "/BackupRetorno/" & chaveVenda & "-sit.xml"))
+        Assert.True(File.Exists(outraResposta))
     End Sub
 
     ''' <summary>

@@ -24,20 +24,32 @@ Public Class EmissaoNFeTestes
                        numero, chaveNfe, situacao, texto, nomeBase & "-ped-eve.xml", nomeBase & "-eve.xml", nomeBase & "-procEventoNFe.xml")
     End Sub
 
+    ''' <summary>
+    ''' The NF-e is sent after an NFC-e that has the same number, and leaves the NFC-e's record
+    ''' as it was; an error file of another note, left in Retorno, is not charged to it.
+    ''' </summary>
     <Fact>
     Public Sub NFeEnviadaEAutorizadaOuRejeitada()
         Preparar()
-        Dim aceita = Chave("55", 15)
-        Dim rejeitada = Chave("55", 16, digitoErrado:=True)
-        InserirNFe(aceita, 15)
-        InserirNFe(rejeitada, 16)
+        InserirProduto("1", ProdutoSimples)
+        InserirVenda("5120261216150000", "Sim", Item("1", "Pao de queijo", 2.5, 2))
+        Assert.True(Buscar(Function() SituacaoNFCe("5120261216150000") = "Autorizado"))
+        Dim numero = CInt(Banco.Valor("select NumeroExtrato from tblXML_NFCe where CodigoVenda = '5120261216150000'"))
+        Dim aceita = Chave("55", numero)
+        Dim rejeitada = Chave("55", numero + 1, digitoErrado:=True)
+        InserirNFe(aceita, numero)
+        InserirNFe(rejeitada, numero + 1)
+        Dim erroDeOutraNota = Configuracoes.PastaUniNFeRetorno.Replace("\", "/") & "/" & Chave("55", 99) & "-pro-rec.err"
+        File.WriteAllText(erroDeOutraNota, "Rejeicao: Duplicidade de NF-e")
         Assert.True(Buscar(Function() CInt(Banco.Valor("select count(*) from tblNFe where Sistuacao_nfe <> 'Enviado'")) = 2))
 
-        Dim nota = Banco.Linhas("select Sistuacao_nfe, num_nfe_fat, Xml_Nfe_Retorno from tblNFe where numero_nfe = 15").Rows(0)
+        Assert.DoesNotContain(aceita, CStr(Banco.Valor("select XmlAssinada from tblXML_NFCe where CodigoVenda = '5120261216150000'")))
+        Dim nota = Banco.Linhas("select Sistuacao_nfe, num_nfe_fat, Xml_Nfe_Retorno from tblNFe where numero_nfe = @p0", numero).Rows(0)
         Assert.Equal("Autorizado", nota("Sistuacao_nfe"))
+        Assert.True(File.Exists(erroDeOutraNota))
         Assert.Matches("^\d{15}$", CStr(nota("num_nfe_fat")))
         Assert.Contains("<nProt>" & CStr(nota("num_nfe_fat")) & "</nProt>", CStr(nota("Xml_Nfe_Retorno")))
-        Dim erro = Banco.Linhas("select Sistuacao_nfe, Historico from tblNFe where numero_nfe = 16").Rows(0)
+        Dim erro = Banco.Linhas("select Sistuacao_nfe, Historico from tblNFe where numero_nfe = @p0", numero + 1).Rows(0)
         Assert.Equal("Erro", erro("Sistuacao_nfe"))
         Assert.Contains(rejeitada & "-nfe.err", CStr(erro("Historico")))
     End Sub
@@ -49,6 +61,8 @@ Public Class EmissaoNFeTestes
         Banco.Executar("insert into tblNFe (chave_nfe, Xml_NFe_Envio, Sistuacao_nfe, serie_nfe, numero_nfe) values (@p0, '<NFe/>', 'Autorizado', '1', 21)", chaveNfe)
         InserirEvento("tblNFe_Cancelamento", "Cancelar", chaveNfe, 21, Evento("110111", chaveNfe, "<descEvento>Cancelamento</descEvento><nProt>135260000000001</nProt><xJust>Venda cancelada pelo cliente</xJust>"), chaveNfe & "_110111_01")
         InserirEvento("tblNFe_Cancelamento", "Cancelar", Chave("55", 22), 22, "pedido que nao e XML", "pedido-22")
+        Dim malformada = Chave("55", 23, digitoErrado:=True)
+        InserirEvento("tblNFe_Cancelamento", "Cancelar", malformada, 23, Evento("110111", malformada, "<descEvento>Cancelamento</descEvento><nProt>135260000000002</nProt><xJust>Venda cancelada pelo cliente</xJust>"), malformada & "_110111_01")
         Assert.True(Buscar(Function() CInt(Banco.Valor("select count(*) from tblNFe_Cancelamento where status_nfe = 'Cancelar'")) = 0))
 
         Assert.Equal("Cancelado", Banco.Valor("select status_nfe from tblNFe_Cancelamento where numero_nfe = 21"))
@@ -60,6 +74,10 @@ Public Class EmissaoNFeTestes
         ' The copy of the .err reply keeps the text that was just read from it.
         Dim copia = File.ReadAllText(Configuracoes.PastaUniNFeBackupErro.Replace("\", "/") & "/pedido-22-eve.err")
         Assert.Contains("pedido-22-ped-eve.xml", copia)
+        ' A cancellation that UniNFe rejects is recorded with its reason.
+        Dim rejeitado = Banco.Linhas("select status_nfe, xMotivo_Retorno from tblNFe_Cancelamento where numero_nfe = 23").Rows(0)
+        Assert.Equal("Erro ao cancelar", rejeitado("status_nfe"))
+        Assert.Contains("digito verificador invalido", CStr(rejeitado("xMotivo_Retorno")))
     End Sub
 
     <Fact>
@@ -75,14 +93,9 @@ Public Class EmissaoNFeTestes
         Assert.Equal(Today, CDate(carta("dhRegEvento")).Date)
         Assert.StartsWith("Código do Evento: 110110|Seguencia: 1|", CStr(carta("motivo_nfe")))
 
-        ' A rejected letter is recorded under the name that the routine's retry reads. Its reply
-        ' comes under the name of the first letter's, whose copy the program keeps, and is
-        ' already in Retorno from an earlier send when the program sends it again.
+        ' A letter that UniNFe rejects is recorded with its reason.
         Dim malformada = chaveNfe.Substring(0, 43) & ((CInt(chaveNfe.Substring(43)) + 1) Mod 10)
-        InserirEvento("tblNFe_CartaCorrecao", "Solicitado", malformada, 32, Evento("110110", malformada, correcao), "cce-31")
-        Dim pastaEmpresa = Configuracoes.PastaUniNFeCNPJ.Replace("\", "/")
-        File.WriteAllText(pastaEmpresa & "/Envio/cce-31-ped-eve.xml", Evento("110110", malformada, correcao))
-        Assert.True(Esperar(Function() File.Exists(pastaEmpresa & "/Retorno/cce-31-eve.xml"), 20))
+        InserirEvento("tblNFe_CartaCorrecao", "Solicitado", malformada, 32, Evento("110110", malformada, correcao), "cce-32")
         Assert.True(Buscar(Function() CInt(Banco.Valor("select count(*) from tblNFe_CartaCorrecao where status_nfe = 'Solicitado'")) = 0))
         Dim rejeitada = Banco.Linhas("select status_nfe, xMotivo_Retorno from tblNFe_CartaCorrecao where numero_nfe = 32").Rows(0)
         Assert.Equal("Erro ao Solicitar", rejeitada("status_nfe"))
@@ -108,6 +121,24 @@ Public Class EmissaoNFeTestes
         Assert.Contains("<cStat>102</cStat>", CStr(inutilizado("XmlRetorno")))
         Assert.Equal("Inutilizado", Banco.Valor("select Situacao from tblXML_NFCe where chaveAcesso = @p0", chaveNfe))
         Assert.Equal("Erro", Banco.Valor("select Situacao from tblnfe_inutilizado where numero_nfe = 43"))
+    End Sub
+
+    ''' <summary>
+    ''' A cancellation and a correction letter whose replies never come under the names their
+    ''' rows expect: each is recorded as an error after its 180-second wait.
+    ''' </summary>
+    <Fact>
+    Public Sub EventosSemRespostaRegistramOTempoExpirado()
+        Preparar()
+        Banco.Executar("insert into tblNFe_Cancelamento (serie_nfe, numero_nfe, chave_nfe, status_nfe, Sistuacao_nfe, NomeArquivo, NomeArquivoRetorno, NomeArquivoBackupAutorizado) values ('1', 24, '', 'Cancelar', 'Cancelar', 'can-24-ped-eve.xml', 'can-24-retorno.xml', '')")
+        Banco.Executar("insert into tblNFe_CartaCorrecao (serie_nfe, numero_nfe, chave_nfe, status_nfe, Sistuacao_nfe, NomeArquivo, NomeArquivoRetorno, NomeArquivoBackupAutorizado) values ('1', 34, '', 'Solicitado', 'Solicitado', 'cce-34-ped-eve.xml', 'cce-34-retorno.xml', '')")
+        IniciarUniNFe()
+        Buscar(Function() True, 1)
+        For Each tabela In {"tblNFe_Cancelamento", "tblNFe_CartaCorrecao"}
+            Dim evento = Banco.Linhas("select status_nfe, xMotivo_Retorno from " & tabela).Rows(0)
+            Assert.Equal("Erro", evento("status_nfe"))
+            Assert.StartsWith("Tempo de retorno Expirou", CStr(evento("xMotivo_Retorno")))
+        Next
     End Sub
 
     ''' <summary>

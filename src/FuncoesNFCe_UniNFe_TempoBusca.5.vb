@@ -325,18 +325,17 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
             '----------------------- AQUI IRÁ GERAR      D       E      T      A       L      H      E       S
             Dim strSqlCupomVenda As String = ""
-            ' Rows are grouped by seller, status and both customer columns, and TOP 1 keeps one
-            ' group. The sums therefore cover all of the sale's rows only when those columns agree
-            ' across them. ValorDesconto is null-safe, but ValorTotalProduto is not.
+            ' The sums cover all of the sale's rows, whatever their seller, status or customer
+            ' columns, and the customer codes are the highest found on them. ValorDesconto is
+            ' null-safe, but ValorTotalProduto is not.
             strSqlCupomVenda &= "" & vbNewLine & "select top 1 sum(ValorTotalProduto) as ValorTotalProduto,  sum(isnull(ValorDesconto,0)) as ValorDesconto, "
-            strSqlCupomVenda &= vbNewLine & "isnull(isnull(CodCliente, ficCodigo),'') as CodCliente, isnull(ficCodigo, '') as ficCodigo,"
+            strSqlCupomVenda &= vbNewLine & "isnull(max(isnull(CodCliente, ficCodigo)),'') as CodCliente, isnull(max(ficCodigo), '') as ficCodigo,"
             strSqlCupomVenda &= vbNewLine & "(select top 1 NomeVendedor from tblCupomVenda  (NOLOCK) b "
             strSqlCupomVenda &= vbNewLine & "where b.Codigovenda in (@CodigoVenda)) as NomeVendedor, "
             strSqlCupomVenda &= vbNewLine & "(select top 1 StatusVenda from tblCupomVenda  (NOLOCK) b "
             strSqlCupomVenda &= vbNewLine & "where b.Codigovenda in (@CodigoVenda)) as StatusVenda "
             strSqlCupomVenda &= vbNewLine & "from tblCupomVenda  (NOLOCK) a"
             strSqlCupomVenda &= vbNewLine & "where Codigovenda in (@CodigoVenda) "
-            strSqlCupomVenda &= vbNewLine & "group by NomeVendedor, StatusVenda, CodCliente,ficCodigo"
             strSqlCupomVenda &= vbNewLine & " "
 
             Dim conBuscarCupomVenda As New SqlClient.SqlConnection("server = " & My.Settings.Sat_Local_Servidor & ";database = " & My.Settings.Sat_Nome_Banco & ";uid = " & My.Settings.Sat_Usuario_Banco & "; pwd = " & My.Settings.Sat_Senha_Banco & "")

@@ -15,7 +15,7 @@ declare @Contem as int;
 update tblXML_NFCe set situacao = 'Erro' where CodigoVenda  in (@CodigoVenda) and CONVERT(NVARCHAR(MAX), XmlRetorno) = ''
 
 declare @Serie as nvarchar(max);
-set @Serie = isnull((select max(serie) as serie from tblXML_NFCe (NOLOCK) ),1)
+set @Serie = isnull((select max(convert(bigint,serie)) as serie from tblXML_NFCe (NOLOCK) ),1)
 
 set @Contem = (select  count(*) from tblXML_NFCe (NOLOCK) 
 where CodigoVenda  in (@CodigoVenda) and situacao <> 'Autorizado')
@@ -27,12 +27,13 @@ order by convert(bigint,NumeroExtrato)
 else
 select isnull(max(convert(bigint,NumeroExtrato) + 1),1) as NumeroExtrato,
 @Serie as serie , @Contem as contem
-from tblXML_NFCe (NOLOCK) 
+from tblXML_NFCe (NOLOCK) where serie = @Serie
  "
 
             ' The query first marks this sale's rows with an empty XmlRetorno as 'Erro'. If any of
             ' its rows are not 'Autorizado', the lowest of those numbers is reused. Otherwise it
-            ' returns the highest stored number plus one with the highest series.
+            ' returns the highest number of the highest series (compared as numbers) plus one,
+            ' in that series.
             Dim Conexao As New SqlConnection("server = " & My.Settings.Sat_Local_Servidor & ";database = " & My.Settings.Sat_Nome_Banco & ";uid = " & My.Settings.Sat_Usuario_Banco & "; pwd = " & My.Settings.Sat_Senha_Banco & "")
             Dim Cmd As New SqlCommand(SQL)
             ' A null sale code becomes an empty string, which matches no rows, so a fresh number

@@ -74,8 +74,8 @@ Module Gerar_NFCe_CupomFiscal
 
     ''' <summary>
     ''' Builds NFCe.xml for one or more sales and stores it per sale in tblXML_NFCe. Parameters are
-    ''' untyped and bound late. Returns False only when a sale, product or payment query fails, and
-    ''' True in every other case.
+    ''' untyped and bound late. Returns True once a row was stored, and False when a query, the
+    ''' XML or its save fails.
     ''' </summary>
     Public Function GerarXml_NFCe(ByVal CodigoVenda, ByVal ValorTotalCupom, ByVal ValorAReceber, ByVal tipoRecebimento, ByVal ValorDesconto, _
                                   ByVal ValorAcrescimo, ByVal Cpf_Cnpj, ByVal IE_Cliente, ByVal Codigto_Cliente, ByVal Nome_Cliente, _
@@ -550,9 +550,9 @@ Module Gerar_NFCe_CupomFiscal
 
                     ' Both query variants first set tblCupomVenda.StatusVenda to 'Finalizado' for
                     ' every sale in the list. That happens before any item is read, even if the
-                    ' XML is never completed. "Sim" groups rows per product and counts distinct
-                    ' products. Otherwise there is one row per sold line, ordered by a.cod, and
-                    ' all rows are counted.
+                    ' XML is never completed. "Sim" merges a product's lines of one unit price
+                    ' and counts distinct products. Otherwise there is one row per sold line,
+                    ' ordered by a.cod, and all rows are counted.
                     If My.Settings.ImpresResumComplet = "Sim" Then
 
                         strcomandoBuscarQtdrestCupomSatInterno = "" & vbNewLine & _
@@ -589,7 +589,7 @@ Module Gerar_NFCe_CupomFiscal
                                                                     "                   a.Situacao in('Finalizado') " & vbNewLine & _
                                                                     "                   AND a.CodigoProduto=b.Cod " & clausula_filtroTaxa & "" & vbNewLine & _
                                                                     "                   AND b.TipoProduto in ('Produzido','Adicionais','Opcionais','Revenda','Serviço')" & vbNewLine & _
-                                                                    "                   group by CodigoProduto, a.DescProduto, a.ValorUnitario, a.ValorTotal"
+                                                                    "                   group by CodigoProduto, a.DescProduto, a.ValorUnitario"
                     Else
                         strcomandoBuscarQtdrestCupomSatInterno = "" & vbNewLine & _
                                                                     "UPDATE tblCupomVenda set StatusVenda = 'Finalizado' where CodigoVenda  in (" & listaCodigoVenda & ") and " & vbNewLine & _
@@ -668,11 +668,11 @@ Module Gerar_NFCe_CupomFiscal
                         TOT_VFRETE += ValorFrete
 
                         Dim Valor_desconto As Double = 0
-                        ' The discount is spread over items in row order. An item smaller than the
-                        ' remaining discount takes 99% of its total, and the rest moves on.
-                        ' Example: 15.00 over items of 10.00 and 20.00 puts 9.90 on the first and
-                        ' 5.10 on the second. A remainder left after the last row is on no item,
-                        ' while total vDesc still carries the full ValorDesconto.
+                        ' The discount is spread over items in row order. An item not larger than
+                        ' the remaining discount takes its whole total, and the rest moves on.
+                        ' Example: 15.00 over items of 10.00 and 20.00 puts 10.00 on the first and
+                        ' 5.00 on the second. Only a discount above the items' total leaves a
+                        ' remainder on no item, while total vDesc carries the full ValorDesconto.
                         If descontoAdcionado > 0 Then
 
                             If descontoAdcionado < ValorTotalItem Then
@@ -680,7 +680,7 @@ Module Gerar_NFCe_CupomFiscal
                                 descontoAdcionado = 0
                             Else
 
-                                Dim Desc As Double = (ValorTotalItem / 100 * 99)
+                                Dim Desc As Double = ValorTotalItem
                                 ' The share goes through ToString("N4") and back to Double in the
                                 ' current culture, so it is rounded to 4 decimals.
                                 descontoAdcionado = descontoAdcionado - (Desc.ToString("N4"))
@@ -759,10 +759,10 @@ Module Gerar_NFCe_CupomFiscal
                         Dim total As Double
                         Dim soma As Double
 
-                        ' All columns are read before det is opened. A DBNull in any column fails
-                        ' the cast and the Catch at the end skips the item with no det. Its
-                        ' amounts are already in TOT_vProd, TOT_VFRETE and the discount, and its
-                        ' nItem number is skipped. Each product row matching the numeric Cod
+                        ' All columns are read before det is opened. A DBNull in any column, or an
+                        ' error while the item is written, ends the function with False at the
+                        ' Catch below, since the item's amounts are already in TOT_vProd,
+                        ' TOT_VFRETE and the discount. Each product row matching the numeric Cod
                         ' writes its own det with the same nItem.
                         For x = 0 To mds.Tables("tblProduto").Rows.Count - 1
                             Try
@@ -1086,7 +1086,7 @@ Module Gerar_NFCe_CupomFiscal
                                         '--CSOSN
                                         .WriteElementString("CSOSN", "201")
 
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
                                         .WriteElementString("pMVAST", ValorPardaoNFCe(Replace(MargemValorAdic_ICMS_ST.ToString("N4"), ",", ".")))
@@ -1122,7 +1122,7 @@ Module Gerar_NFCe_CupomFiscal
                                         '--CSOSN
                                         .WriteElementString("CSOSN", "202")
 
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
 
@@ -1149,7 +1149,7 @@ Module Gerar_NFCe_CupomFiscal
                                         '--CSOSN
                                         .WriteElementString("CSOSN", "203")
 
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
 
@@ -1228,7 +1228,7 @@ Module Gerar_NFCe_CupomFiscal
                                         .WriteElementString("vICMS", ValorPardaoNFCe(Replace(Valor_ICMS_Operacao.ToString("N4"), ",", ".")))
 
                                         '--- ST 'MODALIDADE BASE CÁLCULO
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
                                         .WriteElementString("pMVAST", ValorPardaoNFCe(Replace(MargemValorAdic_ICMS_ST.ToString("N4"), ",", ".")))
@@ -1304,7 +1304,7 @@ Module Gerar_NFCe_CupomFiscal
 
                                         .WriteElementString("vFCP", ValorPardaoNFCe(Replace(Valor_ICMS_FCP.ToString("N4"), ",", ".")))
                                         'Modalidade base de cálculo ST
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
                                         'Percentual de margem de valor adicionado com icms por ST
@@ -1377,7 +1377,7 @@ Module Gerar_NFCe_CupomFiscal
                                         .WriteElementString("CST", "30")
 
                                         'Modalidade base de cálculo ST
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
                                         'Percentual de margem de valor adicionado com icms por ST
@@ -1515,7 +1515,7 @@ Module Gerar_NFCe_CupomFiscal
                                         .WriteElementString("vICMS", ValorPardaoNFCe(Replace(Valor_ICMS_Operacao.ToString("N4"), ",", ".")))
                                         '------------------------------------------ Diferimento
                                         'Modalidade base de cálculo ST
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
                                         'Percentual de margem de valor adicionado com icms por ST
@@ -1562,7 +1562,7 @@ Module Gerar_NFCe_CupomFiscal
                                         .WriteElementString("vICMS", ValorPardaoNFCe(Replace(Valor_ICMS_Operacao.ToString("N4"), ",", ".")))
 
                                         'Modalidade base de cálculo ST
-                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST)
+                                        cstOperacao = BuscarMobTributario(ModalidDeterm_BC_ICMS_ST, True)
                                         .WriteElementString("modBCST", cstOperacao)
 
                                         'Percentual de margem de valor adicionado com icms por ST
@@ -1645,7 +1645,7 @@ Module Gerar_NFCe_CupomFiscal
 
                                 End With
                             Catch ex As Exception
-
+                                Return False
                             End Try
                         Next
                         linha = linha + 1
@@ -1935,9 +1935,9 @@ Module Gerar_NFCe_CupomFiscal
                 CodigoVenda_Nova = word
 
                 Dim lErro As String
-                ' The existence check uses CodigoVenda and NumeroExtrato, but the UPDATE filters
-                ' on CodigoVenda alone. Mensagem_Retorno and Historico are appended after a line
-                ' break. Under SQL Server's default NULL concatenation, a NULL column stays NULL.
+                ' The existence check and the UPDATE both match CodigoVenda and NumeroExtrato, so
+                ' the sale's other notes keep their rows. Mensagem_Retorno and Historico are
+                ' appended after a line break. Under SQL Server's default NULL concatenation, a NULL column stays NULL.
                 lErro = ("" & vbNewLine & _
                 "declare @Contem as int;" & vbNewLine & _
                 "" & vbNewLine & _
@@ -1966,7 +1966,7 @@ Module Gerar_NFCe_CupomFiscal
                 "      ,Historico = (Historico + '' +  '" & vbNewLine & _
                 "' + @Historico)" & vbNewLine & _
                 "      ,serie = @serie" & vbNewLine & _
-                " WHERE CodigoVenda = @CodigoVenda" & vbNewLine & _
+                " WHERE CodigoVenda = @CodigoVenda and NumeroExtrato = @NumeroExtrato" & vbNewLine & _
                 "" & vbNewLine & _
                 " else" & vbNewLine & _
                 "" & vbNewLine & _
@@ -2038,8 +2038,7 @@ Module Gerar_NFCe_CupomFiscal
                 End Try
             Next
 
-            ' The result is True whether or not any row was saved. False comes only from the four
-            ' failed Fill calls.
+            ' The result is True only when a row was saved.
             If int1 > 0 Then
                 Return True
             End If
@@ -2047,14 +2046,16 @@ Module Gerar_NFCe_CupomFiscal
         Catch ex As Exception
 
             ' Any other exception in the body lands here. The file is closed and the function
-            ' still returns True at the end.
+            ' returns False at the end.
             writer.Flush()
             writer.Close()
 
         Finally
-
+            ' Closes the file on every way out, the early Return False included, so the next
+            ' call can open it again.
+            writer.Close()
         End Try
-        Return True
+        Return False
     End Function
     ''' <summary>
     ''' Maps a two-letter UF to its IBGE state code. The match is exact and case-sensitive, and
@@ -2482,16 +2483,17 @@ Module Gerar_NFCe_CupomFiscal
     End Function
     ''' <summary>
     ''' Exact, case-sensitive text map to a code. The first matching test wins, and unknown texts
-    ''' return "", which is written as an empty element.
+    ''' return "", which is written as an empty element. "Pauta(Valor)" is 1 for modBC and 5 for
+    ''' modBCST, which the callers of modBCST ask for with ModalidadeST.
     ''' </summary>
-    Private Function BuscarMobTributario(ByVal ModalidDeterm_BC_ST As Object) As Object
+    Private Function BuscarMobTributario(ByVal ModalidDeterm_BC_ST As Object, Optional ByVal ModalidadeST As Boolean = False) As Object
 
         Dim CodMobTributario As String = ""
 
         Try
             If ModalidDeterm_BC_ST = "Margem Valor Agregado" Then
                 CodMobTributario = "0"
-            ElseIf ModalidDeterm_BC_ST = "Pauta(Valor)" Then
+            ElseIf ModalidDeterm_BC_ST = "Pauta(Valor)" And Not ModalidadeST Then
                 CodMobTributario = "1"
             ElseIf ModalidDeterm_BC_ST = "Preço Tabelado Máx. (valor)" Then
                 CodMobTributario = "2"

@@ -91,6 +91,25 @@ Public Class EmissaoNFCeTestes
         Assert.Single(File.ReadAllLines(Configuracoes.PastaUniNFe & "uninfe.log").Where(Function(linha) linha.Contains(chaveVenda & "-nfe.xml")))
     End Sub
 
+    ''' <summary>
+    ''' A 'Rei' sale with a cancelled NFC-e besides its pending one: the pending one is issued
+    ''' again under its number, and the cancelled one keeps its number and key.
+    ''' </summary>
+    <Fact>
+    Public Sub VendaSatReiComNotaCanceladaMantemANota()
+        Preparar("Nao")
+        InserirVenda("5120261216180000", "Rei", Item("1", "Pao de queijo", 2.5, 2))
+        For Each numero In {7, 8}
+            Banco.Executar("insert into tblXML_NFCe (CodigoVenda, NumeroExtrato, serie, Situacao, chaveAcesso, XmlGerado, XmlRetorno) values ('5120261216180000', @p0, '1', @p1, @p2, '<NFe/>', @p3)",
+                           numero.ToString, If(numero = 7, "Enviado", "Cancelado"), Chave("65", numero), If(numero = 7, "", "<retEvento/>"))
+        Next
+        Assert.True(Buscar(Function() CInt(Banco.Valor("select count(*) from tblXML_NFCe where CodigoVenda = '5120261216180000' and Situacao = 'Autorizado'")) > 0))
+        Dim cancelada = Banco.Linhas("select chaveAcesso, Situacao from tblXML_NFCe where CodigoVenda = '5120261216180000' and NumeroExtrato = '8'")
+        Assert.Equal(1, cancelada.Rows.Count)
+        Assert.Equal(Chave("65", 8), cancelada.Rows(0)("chaveAcesso"))
+        Assert.Equal("Cancelado", cancelada.Rows(0)("Situacao"))
+    End Sub
+
     <Fact>
     Public Sub VendaRejeitadaTemOErroRegistrado()
         Preparar("Sim")

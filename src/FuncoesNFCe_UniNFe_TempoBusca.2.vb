@@ -500,7 +500,9 @@ Module FuncoesNFCe_UniNFe_TempoBusca
                                 End Try
 
 
-                            Else
+                            ElseIf SituacaoAplicativo <> "Iniciado" Then
+                                ' As in the blocks above, Parado only while the application is
+                                ' not Iniciado, so the outcome of this pass's NFCe work stays.
                                 Status_FuncaoNFCe = "Parado"
                             End If
 

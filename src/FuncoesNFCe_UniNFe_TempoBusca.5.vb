@@ -306,8 +306,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                     Return True
                 Else
-                    ' These are set only when GerarXml_NFCe returns False. A sale that isn't found
-                    ' returns False and leaves CodigoRetorno and motivo_nfe unchanged.
+                    ' These are set when GerarXml_NFCe returns False, and by the Catch below on an
+                    ' error. A sale that isn't found returns False and leaves them unchanged.
                     CodigoRetorno = "000"
                     motivo_nfe = "Erro ao Gerar XML!"
                 End If
@@ -315,6 +315,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             End If
 
         Catch ex As Exception
+            CodigoRetorno = "000"
+            motivo_nfe = "Erro ao Gerar XML!"
         End Try
         Return False
     End Function
@@ -368,9 +370,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                     ' function returns False.
                     Dim ValorTotalProduto As Double = ds_CupomVenda.Tables("tblCupomVenda").Rows(contarCupomVenda).Item("ValorTotalProduto")
                     Dim ValorDescontoProduto As Double = ds_CupomVenda.Tables("tblCupomVenda").Rows(contarCupomVenda).Item("ValorDesconto")
-                    ' The customer key is read from ficCodigo, not from the CodCliente column the
-                    ' query builds. An empty ficCodigo skips the customer lookup.
-                    Dim CodCliente As String = ds_CupomVenda.Tables("tblCupomVenda").Rows(contarCupomVenda).Item("ficCodigo")
+                    ' The customer key is the CodCliente column the query builds, which falls back
+                    ' to ficCodigo. An empty one skips the customer lookup.
+                    Dim CodCliente As String = ds_CupomVenda.Tables("tblCupomVenda").Rows(contarCupomVenda).Item("CodCliente")
                     CupomVendaAuxiliar = CodCliente
                     Dim NomeVendedor As String = ds_CupomVenda.Tables("tblCupomVenda").Rows(contarCupomVenda).Item("NomeVendedor")
                     Dim StatusVenda As String = ds_CupomVenda.Tables("tblCupomVenda").Rows(contarCupomVenda).Item("StatusVenda")
@@ -535,7 +537,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                     IE_Cliente = RgCliente
                 End If
 
-                ' Codigto_Cliente comes from the sale's ficCodigo set in BuscarCupomVenda, not
+                ' Codigto_Cliente comes from the sale's CodCliente set in BuscarCupomVenda, not
                 ' from the cod column of the matched row.
                 Codigto_Cliente = txtCodigoCliente
                 Nome_Cliente = Reader.Item("NomeCliente").ToString
@@ -567,7 +569,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         fone = "9999999999"
                     End If
                 End If
-
+                Return True
             End If
 
         Catch ex As Exception

@@ -42,6 +42,7 @@ Friend Module Ambiente
                     .Sat_Usuario_Banco = Usuario
                     .Sat_Senha_Banco = Senha
                     .Usar_BancoDados_Diferentes = ""
+                    .CodTaxaEntrega = TaxaEntrega
                 End With
                 ' The program's modules build their connection strings once, from the settings
                 ' of that moment, as a started program does with its saved settings.

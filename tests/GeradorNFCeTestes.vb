@@ -111,6 +111,25 @@ Public Class GeradorNFCeTestes
     End Sub
 
     ''' <summary>
+    ''' A delivery sale printed in summary, with a product sold in two lines: the lines make one
+    ''' item, and the fee is the freight once.
+    ''' </summary>
+    <Fact>
+    Public Sub FreteDaEntregaNoResumo()
+        PrepararInstalacao()
+        PrepararUniNFe()
+        Configuracoes.ImpresResumComplet = "Sim"
+        InserirProduto("1", ProdutoSimples)
+        InserirProduto(TaxaEntrega, ProdutoSimples)
+        Banco.Executar("insert into tblCliente (cod, NomeCliente, CpfCliente, EnderecoCliente, NumeroCliente, BairroCliente, CidadeCliente, EstadoCliente, CepCliente, TelefoneCliente, TipoPessoa) values ('7', 'Maria Souza', '12345678909', 'Rua B', '20', 'Centro', 'Sao Paulo', 'SP', '01002000', '11999990000', 'F')")
+        InserirVenda("5120261216270000", "Nao", Item("1", "Pao de queijo", 2.5, 1), Item("1", "Pao de queijo", 2.5, 2), Item(TaxaEntrega, "Taxa de entrega", 5, 1))
+        Banco.Executar("update tblCupomVenda set ficCodigo = '7' where CodigoVenda = '5120261216270000'")
+        Dim xml = XmlGerado("5120261216270000")
+        Assert.Equal("5.0000", xml.Descendants(Nfe + "ICMSTot").Single().Element(Nfe + "vFrete").Value)
+        Assert.Equal("7.5000", xml.Descendants(Nfe + "prod").Single().Element(Nfe + "vProd").Value)
+    End Sub
+
+    ''' <summary>
     ''' A company city missing from tblIBGE stops the XML, and the generator says so.
     ''' </summary>
     <Fact>

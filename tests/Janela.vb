@@ -21,6 +21,7 @@ Friend Module Janela
             .SegundosIniciar = "1"
             .Emissao_While_ou_Tempo = "T"
             .Sat_Busca_Automatica = "Sim"
+            .ImpresResumComplet = ""
             .Sat_Local_Servidor = Servidor
             .Sat_Nome_Banco = NomeBanco
             .Sat_Usuario_Banco = Usuario

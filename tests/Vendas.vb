@@ -6,6 +6,10 @@ Friend Module Vendas
 
     Public Const Ncm As String = "19052090"
     Public Const ProdutoSimples As String = "102 - Tributada pelo Simples Nacional sem permissão de crédito"
+    ''' <summary>
+    ''' The delivery fee's product, as the settings name it.
+    ''' </summary>
+    Public Const TaxaEntrega As String = "99"
 
     ''' <summary>
     ''' Points the settings at Pasta/uninfe/ through the program's own Configuração pastas code,

@@ -1937,7 +1937,8 @@ Module Gerar_NFCe_CupomFiscal
                 Dim lErro As String
                 ' The existence check and the UPDATE both match CodigoVenda and NumeroExtrato, so
                 ' the sale's other notes keep their rows. Mensagem_Retorno and Historico are
-                ' appended after a line break. Under SQL Server's default NULL concatenation, a NULL column stays NULL.
+                ' appended after a line break. Under SQL Server's default NULL concatenation, a
+                ' NULL column stays NULL.
                 lErro = ("" & vbNewLine & _
                 "declare @Contem as int;" & vbNewLine & _
                 "" & vbNewLine & _

@@ -429,6 +429,8 @@ continuar:
                 adp.Fill(ds, "tblCadastroCaixa")
                 con.Close()
             Catch ex As Exception
+            Finally
+                con.Dispose()
             End Try
             ' If Fill failed, the table is missing and the loop throws into the outer Catch, which
             ' leaves the list empty.
@@ -455,8 +457,7 @@ continuar:
     ''' <summary>
     ''' Builds a list such as "1','3" from the checked items 1 and 3, so a caller can wrap it in
     ''' quotes for an IN list. cont counts every item, checked or not. If there are items but none
-    ''' is checked, Remove gets a negative start and throws; the Catch swallows it and the saved
-    ''' list keeps its old value.
+    ''' is checked, the saved list becomes empty.
     ''' </summary>
     Public Sub Atualiza_pdvs()
         Try
@@ -474,7 +475,7 @@ continuar:
             Next
 
             If cont > 0 Then
-                sb.Remove(sb.Length - 3, 3)
+                If sb.Length > 0 Then sb.Remove(sb.Length - 3, 3)
                 Dim list = sb.ToString
                 My.Settings.Sat_PDVs_Monitorados = list
                 Try
@@ -887,7 +888,7 @@ endcolece:
         Try
             Dim Parar = 1
             Do While True
-                If lblConexao.Text.ToUpper = My.Settings.Sat_Nome_Banco & " CONECTADO" And lblAppSituacao.Text.ToUpper = My.Settings.Sat_Nome_Banco & " INICIADO" And lblStatus.ForeColor = Color.Blue Then
+                If lblConexao.Text.ToUpper = My.Settings.Sat_Nome_Banco.ToUpper & " CONECTADO" And lblAppSituacao.Text = "Iniciado" And lblStatus.ForeColor = Color.Blue Then
                     BuscarVendasNFCe()
                 End If
             Loop
@@ -1088,7 +1089,7 @@ continuar:
             Next
 
             If cont > 0 Then
-                sb.Remove(sb.Length - 3, 3)
+                If sb.Length > 0 Then sb.Remove(sb.Length - 3, 3)
                 Dim list = sb.ToString
                 My.Settings.Sat_PDVs_Monitorados = list
                 Try

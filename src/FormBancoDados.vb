@@ -165,91 +165,93 @@ Public Class FormBancoDados
             strLine = objReader.ReadLine()
 
             Dim Conttable As Integer = 0
+            Try
 
 
-            ' VB compares Nothing as an empty string, so this loop stops at the first blank line
-            ' as well as at end of file. Any values after a blank line keep their current
-            ' settings.
-            While strLine <> Nothing
+                ' VB compares Nothing as an empty string, so this loop stops at the first blank line
+                ' as well as at end of file. Any values after a blank line keep their current
+                ' settings.
+                While strLine <> Nothing
 
-                Conttable = Conttable + 1
+                    Conttable = Conttable + 1
 
-                Dim result As String = ""
+                    Dim result As String = ""
 
-                If strLine = "" Then
+                    If strLine = "" Then
 
-                Else
+                    Else
 
-                    result = CriptografiaDoSistema.Descriptografar(strLine)
+                        result = CriptografiaDoSistema.Descriptografar(strLine)
 
-                End If
-
-
-                If Conttable = 1 Then
-                    My.Settings.Sat_Local_Servidor = result
-
-                End If
-
-                If Conttable = 2 Then
-                    My.Settings.Sat_Nome_Banco = result
-
-                End If
-
-                If Conttable = 3 Then
-                    My.Settings.Sat_Usuario_Banco = result
-
-                End If
-
-                If Conttable = 4 Then
-                    My.Settings.Sat_Senha_Banco = result
-
-                End If
+                    End If
 
 
-                If Conttable = 5 Then
-                    My.Settings.MonitorarXmlMesAtual = result
+                    If Conttable = 1 Then
+                        My.Settings.Sat_Local_Servidor = result
 
-                End If
+                    End If
 
-                If Conttable = 6 Then
-                    My.Settings.salvarXmlDiariamente = result
+                    If Conttable = 2 Then
+                        My.Settings.Sat_Nome_Banco = result
 
-                End If
+                    End If
 
-                If Conttable = 7 Then
-                    My.Settings.EnviarEmailXmlMensal = result
+                    If Conttable = 3 Then
+                        My.Settings.Sat_Usuario_Banco = result
 
-                End If
+                    End If
 
-                If Conttable = 8 Then
-                    My.Settings.Sat_MinutosPesquisa = result
+                    If Conttable = 4 Then
+                        My.Settings.Sat_Senha_Banco = result
 
-                End If
-
-                If Conttable = 9 Then
-                    My.Settings.Sat_Dias_Pesquisas = result
-
-                End If
+                    End If
 
 
-                If Conttable = 10 Then
-                    My.Settings.Sat_HabilitarTeste = result
+                    If Conttable = 5 Then
+                        My.Settings.MonitorarXmlMesAtual = result
 
-                End If
+                    End If
 
-                If Conttable = 11 Then
-                    My.Settings.Sat_LocalXmlSat = result
+                    If Conttable = 6 Then
+                        My.Settings.salvarXmlDiariamente = result
 
-                End If
+                    End If
+
+                    If Conttable = 7 Then
+                        My.Settings.EnviarEmailXmlMensal = result
+
+                    End If
+
+                    If Conttable = 8 Then
+                        My.Settings.Sat_MinutosPesquisa = result
+
+                    End If
+
+                    If Conttable = 9 Then
+                        My.Settings.Sat_Dias_Pesquisas = result
+
+                    End If
 
 
-                strLine = objReader.ReadLine()
+                    If Conttable = 10 Then
+                        My.Settings.Sat_HabilitarTeste = result
 
-            End While
+                    End If
 
-            My.Settings.Save()
+                    If Conttable = 11 Then
+                        My.Settings.Sat_LocalXmlSat = result
 
-            objReader.Close()
+                    End If
+
+
+                    strLine = objReader.ReadLine()
+
+                End While
+
+                My.Settings.Save()
+            Finally
+                objReader.Close()
+            End Try
 
             ' An empty file returns False, though the settings are still saved above.
             If Conttable > 0 Then
@@ -317,8 +319,8 @@ Public Class FormBancoDados
 
     Private Sub btnGravar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGravar.Click
 
-        ' Any failure in this block is swallowed. The success message at the end shows only when
-        ' every step finished without an exception.
+        ' Any failure in this block is shown in a message. The success message at the end shows
+        ' only when every step finished without an exception.
         Try
 
             My.Settings.Sat_Local_Servidor = txbLocalServidor.Text
@@ -359,7 +361,7 @@ Public Class FormBancoDados
             lblInforme.Visible = True
             lblInforme.Text = "Novo banco Gravado com sucesso! Click Reiniciar."
         Catch ex As Exception
-
+            MsgBox("Erro: " & vbNewLine & ex.ToString)
         End Try
 
     End Sub

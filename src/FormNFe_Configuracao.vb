@@ -72,8 +72,8 @@ Public Class FormNFe_Configuracao
 
             My.Settings.PastaUniNFeBackup = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "Backup"
             My.Settings.PastaUniNFeBackupAutorizacao = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupAutorizado"
-            My.Settings.PastaUniNFeBackupReserva = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupErro"
-            My.Settings.PastaUniNFeBackupErro = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupReserva"
+            My.Settings.PastaUniNFeBackupReserva = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupReserva"
+            My.Settings.PastaUniNFeBackupErro = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupErro"
             My.Settings.PastaUniNFeBackupRetorno = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupRetorno"
             ' Only the PDF path is taken as typed. The other folder paths are derived from the
             ' UniNFe folder and the CNPJ.
@@ -119,12 +119,12 @@ Public Class FormNFe_Configuracao
                 If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta(txtBackupAutorizacao.Text)) Then
 
                 End If
-                txtBackupReserva.Text = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupErro"
+                txtBackupReserva.Text = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupReserva"
                 If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta(txtBackupReserva.Text)) Then
 
                 End If
 
-                txtBackupErro.Text = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupReserva"
+                txtBackupErro.Text = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "BackupErro"
                 If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta(txtBackupErro.Text)) Then
 
                 End If

@@ -19,7 +19,7 @@ Module IniciarSQL
     Dim versaoAtualBanco As String = "01.01.0002"
 
     Public Function teste()
-
+        mySC = New ServiceController("MSSQLSERVER")
         If mySC.Status.Equals(ServiceControllerStatus.Stopped) Or mySC.Status.Equals(ServiceControllerStatus.StopPending) Then
 
             ' Start the service if the current status is stopped.
@@ -36,7 +36,7 @@ Module IniciarSQL
         End If
         Console.WriteLine("Press a key to end the application...")
         Console.ReadLine()
-
+        mySC.Dispose()
         Return False
     End Function
     ''' <summary>
@@ -56,7 +56,7 @@ Module IniciarSQL
             sc.Stop()
             MsgBox("Start")
         End If
-
+        sc.Dispose()
         Return True
 
     End Function

@@ -22,14 +22,18 @@ Module Mod_Gerar_Id_Unico
     Public IncluirNomePc As String = nomePc
     Dim StatusCupom As String = "Nova"
     Public DataHoraAtualizacao As String = ""
+    Dim UltimoMomento As Date
 
     Function gerar_Id_Unica(ByVal tabela)
 
         DataHoraAtualizacao = Now.ToString("yyyyMMdd HH:mm:ss.fff")
 
-        ' "5", the register number and the time to the second: two calls on one register within
-        ' the same second give the same id.
-        Codigo_Id_Unico = numeroPadrao & CodCaixa & Now.ToString("yyyyMMddHHmmss")
+        ' "5", the register number and the time to the tick, one tick past the previous id when the
+        ' clock has not moved on since, so each call gets its own id.
+        Dim momento As Date = Now
+        If momento <= UltimoMomento Then momento = UltimoMomento.AddTicks(1)
+        UltimoMomento = momento
+        Codigo_Id_Unico = numeroPadrao & CodCaixa & momento.ToString("yyyyMMddHHmmssfffffff")
 
         Return True
     End Function

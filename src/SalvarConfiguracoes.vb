@@ -81,7 +81,7 @@ select Descricao,  Definicao from tblConfiguracaoGeral where Descricao = @Descri
             End Try
 
         Catch ex As Exception
-
+            MsgBox("Não foi possivel salvar a configuração " & Convert.ToString(Descrica) & ", erro:" & vbCrLf & ex.ToString, vbInformation, "Erro ao Salvar")
         End Try
     End Sub
 

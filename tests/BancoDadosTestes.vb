@@ -81,6 +81,23 @@ Public Class BancoDadosTestes
         End Using
         Assert.Equal(Servidor, Configuracoes.Sat_Local_Servidor)
         Assert.Equal("4", Configuracoes.Sat_Dias_Pesquisas)
+
+        ' Without the access file's folder the save fails, and says so.
+        Dim pastaBanco As String = Path.Combine(Pasta, "C:", "Taltedex_", "Banco")
+        Directory.Move(pastaBanco, pastaBanco & ".fora")
+        Try
+            Using formulario As New FormBancoDados()
+                formulario.Show()
+                PreencherAcesso(formulario, NomeBanco)
+                formulario.cbxDiasBuscas.Text = "3"
+                Dim mensagens = Capturar(AddressOf formulario.btnGravar.PerformClick)
+                Assert.Single(mensagens)
+                Assert.StartsWith("Erro: ", mensagens(0))
+                Assert.NotEqual("Novo banco Gravado com sucesso! Click Reiniciar.", formulario.lblInforme.Text)
+            End Using
+        Finally
+            Directory.Move(pastaBanco & ".fora", pastaBanco)
+        End Try
     End Sub
 
     <Fact>
@@ -108,6 +125,18 @@ Public Class BancoDadosTestes
     End Sub
 
     <Fact>
+    Public Sub ConfiguracoesGravadasEmSeguidaTemIdsDiferentes()
+        PrepararInstalacao()
+        ' In a lambda, so that the module is first used after the settings are in place.
+        Dim salvar As Action(Of String) = Sub(nome) SalvarConfiguracoes.SalvarConfiguracaoMensagem(nome, "", "/tmp/" & nome)
+        Assert.Empty(Capturar(Sub()
+                                  salvar("PastaUniNFe")
+                                  salvar("PastaUniNFePDF")
+                              End Sub))
+        Assert.Equal(2, CInt(Banco.Valor("select count(distinct IdUnica) from tblConfiguracaoGeral")))
+    End Sub
+
+    <Fact>
     Public Sub SalvarTerminaisMonitorados()
         PrepararInstalacao()
         Banco.Executar("insert into tblCadastroCaixa (NumeroPcTerminal, numcadcaixa, Monitorado, NomeSat) values ('PC01', '1', 'Sim', 'NCFe'), ('PC02', '2', '', ''), ('PC03', '3', '', '')")
@@ -122,12 +151,12 @@ Public Class BancoDadosTestes
             Esperar(Function() principal.lstPDVs.CheckedItems.Count = 2 AndAlso principal.lstPDVs.Items(1).Checked, 10)
             Assert.Equal({"2", "3"}, principal.lstPDVs.CheckedItems.Cast(Of ListViewItem).Select(Function(i) i.Text))
 
-            ' With every terminal unchecked nothing is saved.
+            ' With every terminal unchecked none stays monitored.
             For Each item As ListViewItem In principal.lstPDVs.Items
                 item.Checked = False
             Next
             Capturar(AddressOf principal.btnSalvar.PerformClick)
-            Assert.Equal(2, CInt(Banco.Valor("select count(*) from tblCadastroCaixa where Monitorado = 'Sim'")))
+            Assert.Equal(0, CInt(Banco.Valor("select count(*) from tblCadastroCaixa where Monitorado = 'Sim'")))
         Finally
             Fechar(principal)
         End Try

@@ -518,9 +518,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             RetornoEvento = Editar_Texto.Texto_Normal_BelsaRiaPedido(RetornoEvento)
                         End If
 
-                        Dim strConCred As String = vbCrLf & "update tblNFe_CartaCorrecao set status_nfe = 'Erro', Sistuacao_nfe = 'Erro', xMotivo_Retorno = @xMotivo_Retorno," & vbCrLf & "DataHoraAtualizacao = @DataHoraAtualizacao" & vbCrLf & "where serie_nfe = @serie_nfe and   numero_nfe = @numero_nfe and status_nfe = 'Solicitado'" & vbCrLf
+                        Dim strCmdErroCorrecao As String = vbCrLf & "update tblNFe_CartaCorrecao set status_nfe = 'Erro', Sistuacao_nfe = 'Erro', xMotivo_Retorno = @xMotivo_Retorno," & vbCrLf & "DataHoraAtualizacao = @DataHoraAtualizacao" & vbCrLf & "where serie_nfe = @serie_nfe and   numero_nfe = @numero_nfe and status_nfe = 'Solicitado'" & vbCrLf
                         con = New SqlConnection(strCon)
-                        Cmd = New SqlCommand(strConCred, con)
+                        Cmd = New SqlCommand(strCmdErroCorrecao, con)
                         Cmd.Parameters.AddWithValue("@xMotivo_Retorno", RetornoEvento & "")
                         Cmd.Parameters.AddWithValue("@DataHoraAtualizacao", DataAtual)
                         Cmd.Parameters.AddWithValue("@serie_nfe", serie_nfe & "")

@@ -123,9 +123,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                         If (name1 = "infEvento") Then
 
 
-                                            Dim doc_infinut As XmlDocument = New XmlDocument()
-                                            Dim texto_xml_infinut As String = "<" + name1 + ">" + innerXml1 + "</" + name1 + ">"
-                                            doc_infinut.LoadXml(texto_xml_infinut)
+                                            Dim doc_infEvento As XmlDocument = New XmlDocument()
+                                            Dim texto_xml_infEvento As String = "<" + name1 + ">" + innerXml1 + "</" + name1 + ">"
+                                            doc_infEvento.LoadXml(texto_xml_infEvento)
 
                                             Dim tpAmb As String = ""
                                             Dim verAplic As String = ""
@@ -138,7 +138,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                             Dim dhRegEvent As String = ""
                                             Dim nProt As String = ""
 
-                                            Dim root2 As XmlNode = doc_infinut.DocumentElement
+                                            Dim root2 As XmlNode = doc_infEvento.DocumentElement
                                             For Each nodes2 As XmlNode In root2.ChildNodes
 
                                                 Dim name2 As String = nodes2.Name
@@ -347,9 +347,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                             If (name1 = "infEvento") Then
 
 
-                                                Dim doc_infinut As XmlDocument = New XmlDocument()
-                                                Dim texto_xml_infinut As String = "<" + name1 + ">" + innerXml1 + "</" + name1 + ">"
-                                                doc_infinut.LoadXml(texto_xml_infinut)
+                                                Dim doc_infEvento As XmlDocument = New XmlDocument()
+                                                Dim texto_xml_infEvento As String = "<" + name1 + ">" + innerXml1 + "</" + name1 + ">"
+                                                doc_infEvento.LoadXml(texto_xml_infEvento)
 
                                                 Dim tpAmb As String = ""
                                                 Dim verAplic As String = ""
@@ -362,7 +362,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                                 Dim dhRegEvent As String = ""
                                                 Dim nProt As String = ""
 
-                                                Dim root2 As XmlNode = doc_infinut.DocumentElement
+                                                Dim root2 As XmlNode = doc_infEvento.DocumentElement
                                                 For Each nodes2 As XmlNode In root2.ChildNodes
 
                                                     Dim name2 As String = nodes2.Name

@@ -11,14 +11,14 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
     ''' literal "Erro ao Solicitar". numero_nfe is turned into a string by concatenation with "".
     ''' The method also relies on the module fields strCon, serie_nfe and nomePc being set.
     ''' </summary>
-    Private Sub CartaCorrecaoNFe(ByVal motivo_nfe_informado, ByVal TextoCancelamento, ByVal NomeArquivo, ByVal NomeArquivoRetorno, ByVal NomeArquivoBackupAutorizado, ByVal numero_nfe, ByVal status_nfe_)
+    Private Sub CartaCorrecaoNFe(ByVal motivo_nfe_informado, ByVal TextoCartaCorrecao, ByVal NomeArquivo, ByVal NomeArquivoRetorno, ByVal NomeArquivoBackupAutorizado, ByVal numero_nfe, ByVal status_nfe_)
         Try
             Dim Pasta As String = My.Settings.PastaUniNFeEnvio
 
             ' Writing this file into the send folder is the request itself. A file with the same
             ' name is overwritten. The reply is then awaited under NomeArquivoRetorno.
             Dim arquivo As StreamWriter = New StreamWriter(Pasta & "\" & NomeArquivo.ToString)
-            arquivo.WriteLine(TextoCancelamento)
+            arquivo.WriteLine(TextoCartaCorrecao)
             arquivo.Close()
 
 

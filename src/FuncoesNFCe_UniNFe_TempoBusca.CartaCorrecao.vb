@@ -245,8 +245,8 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         Situacao_Venda = "Erro ao Solicitar"
                         tempo = Now.AddSeconds(-160)
                         ' The "Erro ao Solicitar" value above is overwritten at once.
-                        ' "TempoExpirou" is the value that routes control to the Else branch at
-                        ' 460, which marks the row as 'Erro'. RetornoEvento carries the file name
+                        ' "TempoExpirou" is the value that routes control to the Else branch of
+                        ' the update below, which marks the row as 'Erro'. RetornoEvento carries the file name
                         ' plus the .err text into xMotivo_Retorno.
                         Situacao_Venda = "TempoExpirou"
                         ' A failure writing the copy to PastaUniNFeBackupErro is ignored, so the

@@ -102,7 +102,7 @@ Public Class FormNFe_Configuracao
                 txtPastaEnvio.Text = My.Settings.PastaUniNFe & "\" & My.Settings.cnpjEmpresa & "\" & "Envio"
                 ' Only the send folder's result is reported to the user. A False return from the
                 ' other folder checks is ignored.
-                If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta((txtPastaEnvio.Text))) Then
+                If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta(txtPastaEnvio.Text)) Then
 
                 Else
                     MsgBox("Não foi encontrada a pasta UniNFe")
@@ -111,7 +111,7 @@ Public Class FormNFe_Configuracao
 
 
                 txtBackup.Text = txtPastaEmissorUniNFe.Text & "\" & My.Settings.cnpjEmpresa & "\" & "Backup"
-                If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta((txtBackup.Text))) Then
+                If (Criar_Pasta_Uso_Sistema.ConferirMultiplasPastas_Criar_OU_Abrir_Pasta(txtBackup.Text)) Then
 
                 End If
 

@@ -847,8 +847,7 @@ continuar:
     End Function
     Private Function Falha_iniciar_sql()
         Try
-            ' 1 is FormWindowState.Minimized.
-            Me.WindowState = 1
+            Me.WindowState = FormWindowState.Minimized
             Return False
         Catch ex As Exception
             GoTo continuar

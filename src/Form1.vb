@@ -297,8 +297,7 @@ continuar:
             Dim Qtd = 0
             Dim nomeexe As String = BuscarNomeExeAplicativo(Application.StartupPath)
             For Each processo As Process In Process.GetProcesses
-                Dim LP = (processo.ProcessName)
-                If LP = nomeexe Then
+                If processo.ProcessName = nomeexe Then
                     Qtd = Qtd + 1
                 End If
             Next
@@ -523,8 +522,7 @@ ByVal ext As String) As List(Of System.IO.FileInfo)
             Dim nomeexelst() As Diagnostics.Process = Process.GetProcessesByName(nomeexe)
             Dim contador As Integer = 0
             For Each p As Diagnostics.Process In Process.GetProcesses
-                Dim LP = (p.ProcessName)
-                If LP = nomeexe Then
+                If p.ProcessName = nomeexe Then
                     p.Kill()
                 End If
             Next

@@ -558,9 +558,7 @@ ByVal ext As String) As List(Of System.IO.FileInfo)
                 End If
                 If nomeArquivo.ToUpper = "UNINFE" Then
                     nome = nomeArquivo
-                    Dim inomeexe As String = ""
-                    inomeexe = nome
-                    Dim nomeexelst() As Diagnostics.Process = Process.GetProcessesByName(inomeexe)
+                    Dim nomeexelst() As Diagnostics.Process = Process.GetProcessesByName(nome)
                     If nomeexelst.Length > 0 Then
 
                     Else

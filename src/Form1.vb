@@ -283,8 +283,8 @@ continuar:
             Dim file = Replace(FileAs, "" & pasta & "", "")
             nome = Replace(file, ".exe", "")
             nome = Replace(nome, "\", "")
-            Dim ext = Replace(FileAs, ".exe", "")
-            KillExecultavel(ext)
+            Dim caminhoSemExtensao = Replace(FileAs, ".exe", "")
+            KillExecultavel(caminhoSemExtensao)
         Next
         Return nome
     End Function

@@ -279,11 +279,11 @@ continuar:
     ''' </summary>
     Private Function BuscarNomeExeAplicativo(ByVal pasta) As Object
         Dim nome = ""
-        For Each FileAs In Directory.GetFiles(pasta, "*.exe")
-            Dim file = Replace(FileAs, "" & pasta & "", "")
+        For Each caminhoArquivo In Directory.GetFiles(pasta, "*.exe")
+            Dim file = Replace(caminhoArquivo, "" & pasta & "", "")
             nome = Replace(file, ".exe", "")
             nome = Replace(nome, "\", "")
-            Dim caminhoSemExtensao = Replace(FileAs, ".exe", "")
+            Dim caminhoSemExtensao = Replace(caminhoArquivo, ".exe", "")
             KillExecultavel(caminhoSemExtensao)
         Next
         Return nome
@@ -542,8 +542,8 @@ ByVal ext As String) As List(Of System.IO.FileInfo)
     Private Function BuscarNomeExe(ByVal pasta) As Object
         Dim nome As String = ""
         Try
-            For Each FileAs In Directory.GetFiles(pasta, "*.exe")
-                Dim rst = Replace(FileAs, "" & pasta & "", "")
+            For Each caminhoArquivo In Directory.GetFiles(pasta, "*.exe")
+                Dim rst = Replace(caminhoArquivo, "" & pasta & "", "")
                 Dim nomeArquivo = Replace(rst, ".exe", "")
                 nomeArquivo = Replace(nomeArquivo, "\", "")
                 If nomeArquivo.ToUpper = "UNINFESERVICO" Then

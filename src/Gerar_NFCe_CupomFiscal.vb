@@ -2063,7 +2063,7 @@ Module Gerar_NFCe_CupomFiscal
     ''' unknown values return "".
     ''' </summary>
     Private Function BuscarCodigoEstadoIBGE(ByVal Estado As Object) As Object
-        Dim CodigoCidadeIBGE As String = ""
+        Dim CodigoEstadoIBGE As String = ""
         Try
 
             Dim StrEstados As String = _
@@ -2076,59 +2076,59 @@ Module Gerar_NFCe_CupomFiscal
                 ""
 
             If Estado = "AC" Then
-                CodigoCidadeIBGE = "12"
+                CodigoEstadoIBGE = "12"
             ElseIf Estado = "AL" Then
-                CodigoCidadeIBGE = "27"
+                CodigoEstadoIBGE = "27"
             ElseIf Estado = "AP" Then
-                CodigoCidadeIBGE = "16"
+                CodigoEstadoIBGE = "16"
             ElseIf Estado = "AM" Then
-                CodigoCidadeIBGE = "13"
+                CodigoEstadoIBGE = "13"
             ElseIf Estado = "BA" Then
-                CodigoCidadeIBGE = "29"
+                CodigoEstadoIBGE = "29"
             ElseIf Estado = "CE" Then
-                CodigoCidadeIBGE = "23"
+                CodigoEstadoIBGE = "23"
             ElseIf Estado = "DF" Then
-                CodigoCidadeIBGE = "53"
+                CodigoEstadoIBGE = "53"
             ElseIf Estado = "ES" Then
-                CodigoCidadeIBGE = "32"
+                CodigoEstadoIBGE = "32"
             ElseIf Estado = "GO" Then
-                CodigoCidadeIBGE = "52"
+                CodigoEstadoIBGE = "52"
             ElseIf Estado = "MA" Then
-                CodigoCidadeIBGE = "21"
+                CodigoEstadoIBGE = "21"
             ElseIf Estado = "MT" Then
-                CodigoCidadeIBGE = "51"
+                CodigoEstadoIBGE = "51"
             ElseIf Estado = "MS" Then
-                CodigoCidadeIBGE = "50"
+                CodigoEstadoIBGE = "50"
             ElseIf Estado = "MG" Then
-                CodigoCidadeIBGE = "31"
+                CodigoEstadoIBGE = "31"
             ElseIf Estado = "PA" Then
-                CodigoCidadeIBGE = "15"
+                CodigoEstadoIBGE = "15"
             ElseIf Estado = "PB" Then
-                CodigoCidadeIBGE = "25"
+                CodigoEstadoIBGE = "25"
             ElseIf Estado = "PR" Then
-                CodigoCidadeIBGE = "41"
+                CodigoEstadoIBGE = "41"
             ElseIf Estado = "PE" Then
-                CodigoCidadeIBGE = "26"
+                CodigoEstadoIBGE = "26"
             ElseIf Estado = "PI" Then
-                CodigoCidadeIBGE = "22"
+                CodigoEstadoIBGE = "22"
             ElseIf Estado = "RR" Then
-                CodigoCidadeIBGE = "14"
+                CodigoEstadoIBGE = "14"
             ElseIf Estado = "RO" Then
-                CodigoCidadeIBGE = "11"
+                CodigoEstadoIBGE = "11"
             ElseIf Estado = "RJ" Then
-                CodigoCidadeIBGE = "33"
+                CodigoEstadoIBGE = "33"
             ElseIf Estado = "RN" Then
-                CodigoCidadeIBGE = "24"
+                CodigoEstadoIBGE = "24"
             ElseIf Estado = "RS" Then
-                CodigoCidadeIBGE = "43"
+                CodigoEstadoIBGE = "43"
             ElseIf Estado = "SC" Then
-                CodigoCidadeIBGE = "42"
+                CodigoEstadoIBGE = "42"
             ElseIf Estado = "SP" Then
-                CodigoCidadeIBGE = "35"
+                CodigoEstadoIBGE = "35"
             ElseIf Estado = "SE" Then
-                CodigoCidadeIBGE = "28"
+                CodigoEstadoIBGE = "28"
             ElseIf Estado = "TO" Then
-                CodigoCidadeIBGE = "17"
+                CodigoEstadoIBGE = "17"
             End If
 
         Catch ex As Exception
@@ -2136,7 +2136,7 @@ Module Gerar_NFCe_CupomFiscal
         End Try
 
 
-        Return CodigoCidadeIBGE
+        Return CodigoEstadoIBGE
 
     End Function
     ''' <summary>

@@ -1798,7 +1798,7 @@ Module Gerar_NFCe_CupomFiscal
                             Dim ValorTotalRecebeido As Double = 0
 
                             For i = 0 To ds.Tables("tblRegitroTipoRecebimento").Rows.Count - 1
-                                Dim IdTipoRecebimento As String = ds.Tables("tblRegitroTipoRecebimento").Rows(i).Item("NomeTipoRecebimento")
+                                Dim NomeTipoRecebimento As String = ds.Tables("tblRegitroTipoRecebimento").Rows(i).Item("NomeTipoRecebimento")
                                 Dim ValorRecebido As Double = ds.Tables("tblRegitroTipoRecebimento").Rows(i).Item("ValorRecebido")
                                 Dim OrdemTipoMonetario As String = ds.Tables("tblRegitroTipoRecebimento").Rows(i).Item("OrdemTipoMonetario")
 
@@ -1818,7 +1818,7 @@ Module Gerar_NFCe_CupomFiscal
 
                                 ' xPag carries the payment name only for type 99.
                                 If filtroOrdemTipoMonetario = "99" Then
-                                    .WriteElementString("xPag", IdTipoRecebimento)
+                                    .WriteElementString("xPag", NomeTipoRecebimento)
                                 End If
 
                                 .WriteEndElement()

@@ -292,7 +292,7 @@ Module Gerar_NFCe_CupomFiscal
 
                     For i = 0 To ds.Tables("tblProdVendido").Rows.Count - 1
 
-                        Dim quantidade As String = ds.Tables("tblProdVendido").Rows(i).Item("ValorTotal")
+                        Dim valorTaxa As String = ds.Tables("tblProdVendido").Rows(i).Item("ValorTotal")
 
                         ident_indPres = "4"
 

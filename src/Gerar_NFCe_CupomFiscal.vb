@@ -171,7 +171,7 @@ Module Gerar_NFCe_CupomFiscal
             Dim ident_procEmi As String
             Dim ident_verProc As String
 
-            Dim ident_cEmit As String
+            Dim ident_cEANTrib As String
 
             ' A key passed in through Chave_NFCe_Para_gerar is reused only when its yyMM matches
             ' the current month. Its other parts are not compared with the current CNPJ, series or
@@ -880,9 +880,9 @@ Module Gerar_NFCe_CupomFiscal
 
                                 ' Without a barcode, both cEAN and cEANTrib are "SEM GTIN".
                                 Dim Cean As String = "SEM GTIN"
-                                ident_cEmit = "SEM GTIN"
+                                ident_cEANTrib = "SEM GTIN"
                                 If CodigoBarras <> "" Then
-                                    ident_cEmit = CodigoBarras
+                                    ident_cEANTrib = CodigoBarras
                                     Cean = CodigoBarras
                                 End If
 
@@ -903,7 +903,7 @@ Module Gerar_NFCe_CupomFiscal
                                     .WriteElementString("qCom", ValorPardaoNFCe(Replace(qtde.ToString("N4"), ",", ".")))
                                     .WriteElementString("vUnCom", ValorPardaoNFCe(Replace(ValorUnitario.ToString("N4"), ",", ".")))
                                     .WriteElementString("vProd", ValorPardaoNFCe(Replace(ValorTotalItem.ToString("N4"), ",", ".")))
-                                    .WriteElementString("cEANTrib", ident_cEmit)
+                                    .WriteElementString("cEANTrib", ident_cEANTrib)
                                     .WriteElementString("uTrib", UnidadeMedida)
                                     .WriteElementString("qTrib", ValorPardaoNFCe(Replace(qtde.ToString("N4"), ",", ".")))
                                     .WriteElementString("vUnTrib", ValorPardaoNFCe(Replace(ValorUnitario.ToString("N4"), ",", ".")))

@@ -1934,12 +1934,12 @@ Module Gerar_NFCe_CupomFiscal
 
                 CodigoVenda_Nova = word
 
-                Dim lErro As String
+                Dim strcomandoSalvarXml As String
                 ' The existence check and the UPDATE both match CodigoVenda and NumeroExtrato, so
                 ' the sale's other notes keep their rows. Mensagem_Retorno and Historico are
                 ' appended after a line break. Under SQL Server's default NULL concatenation, a
                 ' NULL column stays NULL.
-                lErro = ("" & vbNewLine & _
+                strcomandoSalvarXml = ("" & vbNewLine & _
                 "declare @Contem as int;" & vbNewLine & _
                 "" & vbNewLine & _
                 "set @Contem = (select count(*) from tblXML_NFCe (NOLOCK)  where CodigoVenda = @CodigoVenda and " & vbNewLine & _
@@ -2000,7 +2000,7 @@ Module Gerar_NFCe_CupomFiscal
                 "" & vbNewLine & _
                 "")
                 con = New SqlConnection(strCon)
-                Cmd = New SqlCommand(lErro, con)
+                Cmd = New SqlCommand(strcomandoSalvarXml, con)
                 Cmd.Parameters.AddWithValue("@CodigoVenda", CodigoVenda_Nova)
                 ' A parameter whose value is Nothing is treated by ADO.NET as not supplied, and
                 ' the batch would fail. The If(…, "") wrappers send an empty string instead.

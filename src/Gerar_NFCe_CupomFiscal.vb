@@ -1925,7 +1925,7 @@ Module Gerar_NFCe_CupomFiscal
 
             CodigoVenda_Nova = CodigoVenda
 
-            Dim int1 As Integer = 0
+            Dim vendasGravadas As Integer = 0
 
             Dim s As String = CodigoVenda
             Dim words As String() = s.Split(New Char() {","c})
@@ -2027,10 +2027,10 @@ Module Gerar_NFCe_CupomFiscal
                 Try
                     con.Open()
                     ' ExecuteReader runs the batch and the reader is never read. Closing the
-                    ' connection in Finally ends it. int1 counts successful executions, and
+                    ' connection in Finally ends it. vendasGravadas counts successful executions, and
                     ' failures are swallowed.
                     dr = Cmd.ExecuteReader()
-                    int1 = int1 + 1
+                    vendasGravadas = vendasGravadas + 1
                 Catch erro As Exception
 
                 Finally
@@ -2040,7 +2040,7 @@ Module Gerar_NFCe_CupomFiscal
             Next
 
             ' The result is True only when a row was saved.
-            If int1 > 0 Then
+            If vendasGravadas > 0 Then
                 Return True
             End If
 

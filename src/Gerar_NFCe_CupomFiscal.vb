@@ -2341,9 +2341,9 @@ Module Gerar_NFCe_CupomFiscal
 
         ' When nothing is left before the point, a leading 0 is added, so "5000" → ".5000" becomes
         ' "0.5000".
-        Dim sehjjj As String = Left(Sehvalor, Len(Sehvalor) - 5)
+        Dim parteInteira As String = Left(Sehvalor, Len(Sehvalor) - 5)
 
-        If sehjjj = "" Then
+        If parteInteira = "" Then
             Sehvalor = "0" + Sehvalor
         End If
 
@@ -2426,9 +2426,9 @@ Module Gerar_NFCe_CupomFiscal
 
         Dim Sehvalor As String = sEntrada2 & "." & sEntrada1
 
-        Dim sehjjj As String = Left(Sehvalor, Len(Sehvalor) - 3)
+        Dim parteInteira As String = Left(Sehvalor, Len(Sehvalor) - 3)
 
-        If sehjjj = "" Then
+        If parteInteira = "" Then
             Sehvalor = "0" + Sehvalor
         End If
 

@@ -35,7 +35,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         Cmd.Parameters.AddWithValue("@Resultado", Resultado)
                         Cmd.Parameters.AddWithValue("@XmlRetorno", If(Resultado = "Inutilizado", XmlRetorno, ""))
                         Cmd.Parameters.AddWithValue("@Historico", vbNewLine & LerRetornoUniNFe(temp))
-                        Cmd.Parameters.AddWithValue("@serie_nfe", Convert.ToString(serie_nfe))
+                        Cmd.Parameters.AddWithValue("@serie_nfe", serie_nfe)
                         Cmd.Parameters.AddWithValue("@numero_nfe", Convert.ToString(numero_nfe))
                         Cmd.Parameters.AddWithValue("@Situacao", Convert.ToString(Situacao))
                         Cmd.Parameters.AddWithValue("@chave_nfe", Convert.ToString(chave_nfe))

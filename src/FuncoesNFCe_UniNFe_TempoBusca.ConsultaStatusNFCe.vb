@@ -103,10 +103,9 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                             Dim nodeAtributo As String = ""
 
-                            Dim tempTextoCopy = tempTexto
                             ' Everything after the first hyphen is joined back with hyphens, e.g.
                             ' "KEY-pro-rec" gives "pro-rec".
-                            Dim spliter As String() = tempTextoCopy.Split("-"c)
+                            Dim spliter As String() = tempTexto.Split("-"c)
 
                             Dim position As Integer = 0
                             Dim Tipo_FunDom_XML As String = ""

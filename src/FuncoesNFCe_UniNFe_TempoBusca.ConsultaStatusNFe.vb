@@ -88,8 +88,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                             Dim Arquivo As String = RetornoName.Replace(RetornoExt, "")
 
                             Dim StrRetorno As String = ""
-                            Dim Texto As String = Arquivo
-                            Dim Mat() As String = Texto.Split("-")
+                            Dim Mat() As String = Arquivo.Split("-")
                             Dim contador As Integer = 0
                             Dim Validar As String = ""
                             Dim txtValidar As String

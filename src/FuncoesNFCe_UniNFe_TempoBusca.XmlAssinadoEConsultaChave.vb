@@ -290,8 +290,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                         My.Settings.PastaUniNFeBackup & "\" & Pasta02 & vbNewLine & _
                         My.Settings.PastaUniNFeBackupRetorno & vbNewLine & My.Settings.PastaUniNFeRetorno
 
-                    Dim stringDividida As String = DiretorioUNI
-                    Dim stringDividida2 As String() = stringDividida.Split(ControlChars.Cr)
+                    Dim stringDividida2 As String() = DiretorioUNI.Split(ControlChars.Cr)
 
                     Dim contagem = 0
 

@@ -168,7 +168,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                         ' start of a run. Until a matching file is read it holds
                                         ' the code from an earlier file or call, and the last
                                         ' matching file in a pass decides it.
-                                        CodigoRetorno = (CodigoRetornoUniNFe(MensagemRetorno))
+                                        CodigoRetorno = CodigoRetornoUniNFe(MensagemRetorno)
                                         CodigoRetorno = CodigoRetorno
 
                                         ' Any other code is logged as an error but does not end

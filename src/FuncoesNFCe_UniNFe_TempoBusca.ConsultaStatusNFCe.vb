@@ -16,7 +16,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
             ' This is the deadline, not the start time. The loop leaves after the first pass that
             ' finishes once Now is past it, so the last pass can run over the 60 seconds.
-            Dim DataHoraInicioPesquisarPastas As DateTime = Now.AddSeconds(60)
+            Dim DataHoraLimitePesquisarPastas As DateTime = Now.AddSeconds(60)
             Dim PesquisarPastasArquivos As String = "Sim"
 
             Dim ContarPastasArquivos As DateTime = Now.AddSeconds(60)
@@ -444,7 +444,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                 Dim DataHoraAtualFinal As DateTime = Now
 
-                Dim span As TimeSpan = DataHoraAtualFinal.Subtract(DataHoraInicioPesquisarPastas)
+                Dim span As TimeSpan = DataHoraAtualFinal.Subtract(DataHoraLimitePesquisarPastas)
                 ' Elapsed time minus the deadline, so this counts up from about -60 toward 0. The
                 ' string goes through implicit conversion to Integer, e.g. 20 seconds into the
                 ' wait gives about -40.
@@ -452,7 +452,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
 
                 'Verificar Tempo para retornar ao Inicio do Sistema
-                If DataHoraInicioPesquisarPastas < Now Then
+                If DataHoraLimitePesquisarPastas < Now Then
                     PesquisarPastasArquivos = ""
                 End If
 

@@ -249,7 +249,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                     ' This holds DataHoraAtualizacao. A null value throws here, into the Catch
                     ' below.
-                    Dim XmlRetorno As String = ds4.Tables("tblXML_NFCe").Rows(i)("DataHoraAtualizacao")
+                    Dim DataHoraAtualizacao_ As String = ds4.Tables("tblXML_NFCe").Rows(i)("DataHoraAtualizacao")
                     Dim ChaveAcesso As String = ds4.Tables("tblXML_NFCe").Rows(i)("ChaveAcesso")
                     Dim NumeroExtrato As String = ds4.Tables("tblXML_NFCe").Rows(i)("NumeroExtrato")
                     Dim serie As Integer = ds4.Tables("tblXML_NFCe").Rows(i)("serie")
@@ -258,7 +258,7 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                     txtserie = serie
 
 
-                    Dim DataEnvio As Date = XmlRetorno
+                    Dim DataEnvio As Date = DataHoraAtualizacao_
                     Dim PastaEnvio As String = DataEnvio.ToString("yyyyMM")
                     Dim PastaEOUTRA As String = My.Settings.PastaUniNFeCNPJ & "\Backup\Autorizados\" & PastaEnvio
 

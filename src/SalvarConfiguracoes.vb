@@ -58,9 +58,9 @@ select Descricao,  Definicao from tblConfiguracaoGeral where Descricao = @Descri
             Cmd.Parameters.AddWithValue("@pDescricao", Convert.ToString(Descrica))
             Cmd.Parameters.AddWithValue("@pObs", Convert.ToString(Obs))
             Cmd.Parameters.AddWithValue("@pDefinicao", Convert.ToString(Definicao))
-            Cmd.Parameters.AddWithValue("@pIdUnica", Convert.ToString(Codigo_Id_Unico))
-            Cmd.Parameters.AddWithValue("@pNomePc", Convert.ToString(IncluirNomePc))
-            Cmd.Parameters.AddWithValue("@pDataHoraAtualizacao", Convert.ToString(DataHoraAtualizacao))
+            Cmd.Parameters.AddWithValue("@pIdUnica", Codigo_Id_Unico)
+            Cmd.Parameters.AddWithValue("@pNomePc", IncluirNomePc)
+            Cmd.Parameters.AddWithValue("@pDataHoraAtualizacao", DataHoraAtualizacao)
             Try 'comeca o tente 
                 con.Open() ' A conexão
 

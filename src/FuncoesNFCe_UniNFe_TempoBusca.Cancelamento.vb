@@ -178,7 +178,6 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                             ' cancellation. Any other code is a rejection, with
                                             ' xMotivo as the reason.
                                             If stat_ = "135" Then
-                                                status_ = status_
                                                 ' Moving the deadline 160 seconds into the past ends
                                                 ' the loop after the rest of this pass. The pass
                                                 ' still checks the error files and runs the update.
@@ -188,7 +187,6 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
 
                                             Else
-                                                status_ = status_
                                                 RetornoCancelamento = "Erro ao cancelar"
 
                                                 ' The loop condition is deadline >= Now, so this
@@ -407,13 +405,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                                 Next
 
                                                 If stat_ = "135" Then
-                                                    status_ = status_
                                                     ArquivoMovidoRetorno = "ok"
                                                     RetornoCancelamento = "Cancelado"
                                                     tempoEsperado = Now.AddSeconds(-180)
 
                                                 Else
-                                                    status_ = status_
                                                     RetornoCancelamento = "Erro ao cancelar"
                                                     tempoEsperado = Now.AddSeconds(-180)
 

@@ -189,7 +189,6 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                                             ' Le o codigo de retorno para veriicar se ocorreu problema na geracao da NFe
                                             If cStat = "135" Then
-                                                RetornoEvento = RetornoEvento
                                                 ' Moving the deadline into the past makes this the
                                                 ' last pass. Any negative offset works; -160 and
                                                 ' -180 are used interchangeably in this method.
@@ -198,7 +197,6 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                                 Situacao_Venda = "Confirmado"
                                             Else
                                                 'ocorreu um problema no envio ou na geracao do Xml da NFe
-                                                RetornoEvento = RetornoEvento
                                                 Situacao_Venda = "Erro ao Solicitar"
                                                 ' tempo = Now ends the loop only once the clock has
                                                 ' moved past it by the next check. The remaining
@@ -413,13 +411,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
 
                                                 ' Le o codigo de retorno para veriicar se ocorreu problema na geracao da NFe
                                                 If cStat = "135" Then
-                                                    RetornoEvento = RetornoEvento
                                                     Status_Venda = "ok"
                                                     Situacao_Venda = "Confirmado"
                                                     tempo = Now.AddSeconds(-180)
                                                 Else
                                                     'ocorreu um problema no envio ou na geracao do Xml da NFe
-                                                    RetornoEvento = RetornoEvento
                                                     Situacao_Venda = "Erro ao Solicitar"
                                                     tempo = Now.AddSeconds(-180)
                                                 End If

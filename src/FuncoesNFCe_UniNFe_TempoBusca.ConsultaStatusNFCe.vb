@@ -202,13 +202,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                         'Ler Arquivo
                                         RetornoAutorizado = LerRetornoUniNFe(MensagemRetorno)
 
-                                        RetornoAutorizado = RetornoAutorizado
                                         ' CodigoRetorno is module-level and not cleared when this
                                         ' method starts, so the check after this loop sees the
                                         ' last value set, even one from an earlier file or call.
                                         CodigoRetorno = CodigoRetornoUniNFe(MensagemRetorno)
 
-                                        CodigoRetorno = CodigoRetorno
 
                                         ' In the NF-e status codes, 100 means use authorized. Any
                                         ' other code for this key is recorded as an error.

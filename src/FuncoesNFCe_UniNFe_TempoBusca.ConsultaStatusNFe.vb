@@ -163,13 +163,11 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                         Catch ex As Exception
                                         End Try
                                         RetornoBrasil = LerRetornoUniNFe(MensagemRetorno)
-                                        RetornoBrasil = RetornoBrasil
                                         ' CodigoRetorno is module-level and isn't reset at the
                                         ' start of a run. Until a matching file is read it holds
                                         ' the code from an earlier file or call, and the last
                                         ' matching file in a pass decides it.
                                         CodigoRetorno = CodigoRetornoUniNFe(MensagemRetorno)
-                                        CodigoRetorno = CodigoRetorno
 
                                         ' Any other code is logged as an error but does not end
                                         ' the loop. The run then ends on an error file or the

@@ -327,7 +327,6 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                 End If
                                 Achou__ += 1
                             Next
-                            VariavelXml = VariavelXml
 
 
                             ' A signed nfe.xml is stored but not counted as found, so the search still

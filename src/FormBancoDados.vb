@@ -445,7 +445,6 @@ Public Class FormBancoDados
         Finally
             'Fechar a conexao
             con.Dispose()
-            con.Dispose()
 
         End Try
         Return (True)

@@ -576,7 +576,6 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
             Return False
         Finally
             con.Dispose()
-            con.Dispose()
         End Try
         Return False
     End Function

@@ -684,7 +684,7 @@ Module Gerar_NFCe_CupomFiscal
                                 ' The share goes through ToString("N4") and back to Double in the
                                 ' current culture, so it is rounded to 4 decimals.
                                 descontoAdcionado = descontoAdcionado - (Desc.ToString("N4"))
-                                Valor_desconto = (Desc.ToString("N4"))
+                                Valor_desconto = Desc.ToString("N4")
 
                             End If
 

@@ -562,11 +562,12 @@ Module FuncoesNFCe_UniNFe_TempoBusca
                                         If VerificarUniNFe() Then
 
                                             Status_FuncaoNFCe = "Emitir"
-                                            ' The shared nProt_NFe, NumeroNFCe, serie_nfe and
+                                            ' The shared nProt_NFe, CodigoRetorno and the NFC-e's
+                                            ' CodigoVenda are cleared, and NumeroNFCe, serie_nfe and
                                             ' Chave_Acesso_NFCe are set from this row before the
-                                            ' call, and the NFC-e's CodigoVenda is cleared, so
-                                            ' nothing from a previous document is left in them.
+                                            ' call, so nothing from a previous document is left in them.
                                             nProt_NFe = ""
+                                            CodigoRetorno = ""
                                             CodigoVenda = ""
                                             NumeroNFCe = numero_nfe_
                                             serie_nfe = serie_nfe_

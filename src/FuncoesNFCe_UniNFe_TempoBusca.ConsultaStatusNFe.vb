@@ -163,10 +163,10 @@ Partial Module FuncoesNFCe_UniNFe_TempoBusca
                                         Catch ex As Exception
                                         End Try
                                         RetornoBrasil = LerRetornoUniNFe(MensagemRetorno)
-                                        ' CodigoRetorno is module-level and isn't reset at the
-                                        ' start of a run. Until a matching file is read it holds
-                                        ' the code from an earlier file or call, and the last
-                                        ' matching file in a pass decides it.
+                                        ' CodigoRetorno is module-level; the NF-e block clears
+                                        ' it before each note, so it stays empty until a matching
+                                        ' file is read, and the last matching file in a pass
+                                        ' decides it.
                                         CodigoRetorno = CodigoRetornoUniNFe(MensagemRetorno)
 
                                         ' Any other code is logged as an error but does not end

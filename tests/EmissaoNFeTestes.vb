@@ -26,7 +26,9 @@ Public Class EmissaoNFeTestes
 
     ''' <summary>
     ''' The NF-e is sent after an NFC-e that has the same number, and leaves the NFC-e's record
-    ''' as it was; an error file of another note, left in Retorno, is not charged to it.
+    ''' as it was; an error file of another note, left in Retorno, is not charged to it. UniNFe
+    ''' already holds the accepted note, as when it is sent again, so its authorized copies are
+    ''' in place before the reply that carries the protocol.
     ''' </summary>
     <Fact>
     Public Sub NFeEnviadaEAutorizadaOuRejeitada()
@@ -39,6 +41,11 @@ Public Class EmissaoNFeTestes
         Dim rejeitada = Chave("55", numero + 1, digitoErrado:=True)
         InserirNFe(aceita, numero)
         InserirNFe(rejeitada, numero + 1)
+        Dim autorizados = Configuracoes.PastaUniNFe & Cnpj & "/Backup/Autorizados/" & Now.ToString("yyyyMM") & "/"
+        Dim enviada = CStr(Banco.Valor("select Xml_NFe_Envio from tblNFe where chave_nfe = @p0", aceita))
+        File.WriteAllText(autorizados & aceita & "-nfe.xml", enviada)
+        File.WriteAllText(autorizados & aceita & "-procNFe.xml", "<nfeProc xmlns=""" & Nfe & """ versao=""4.00"">" & enviada &
+                          "<protNFe versao=""4.00""><infProt><chNFe>" & aceita & "</chNFe><nProt>135260000000001</nProt><cStat>100</cStat></infProt></protNFe></nfeProc>")
         Dim erroDeOutraNota = Configuracoes.PastaUniNFeRetorno.Replace("\", "/") & "/" & Chave("55", 99) & "-pro-rec.err"
         File.WriteAllText(erroDeOutraNota, "Rejeicao: Duplicidade de NF-e")
         Assert.True(Buscar(Function() CInt(Banco.Valor("select count(*) from tblNFe where Sistuacao_nfe <> 'Enviado'")) = 2))

@@ -27,8 +27,7 @@ Public Class JanelaPrincipalTestes
                                                                              End Function, 90)
             Assert.True(acompanhar(Function() autorizada("5120261216150000")))
             Assert.True(acompanhar(Function() situacoes.Contains("Busca") AndAlso situacoes.Contains("Execultando")))
-            Esperar(Function() False, 2)
-            Assert.StartsWith(SituacaoDaBusca(), principal.lblStatus.Text)
+            Assert.True(Esperar(Function() principal.lblStatus.Text.StartsWith(SituacaoDaBusca()), 10))
             Assert.Matches("^\d\d:\d\d:\d\d     -?\d+$", principal.lblHorario.Text)
 
             principal.btnParar.PerformClick()
